@@ -563,7 +563,7 @@ Public Class Message
                         lAttach = New Attachment
                         lAttach.FlowId = IIf(IsDBNull(tblAttachments.Rows(i)("FlowId")), 0, tblAttachments.Rows(i)("FlowId"))
                         lAttach.MsgId = tblAttachments.Rows(i)("MsgId")
-                        lAttach.Path = tblAttachments.Rows(i)("Attachment")
+                        lAttach.Attachment = tblAttachments.Rows(i)("Attachment")
                         lAttach.AttachSize = tblAttachments.Rows(i)("AttachSize")
                         lAttach.Extension = tblAttachments.Rows(i)("Extension")
                         lAttach.AttachedBy = tblAttachments.Rows(i)("AttachedBy")

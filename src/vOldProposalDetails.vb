@@ -340,7 +340,7 @@ Public Class vOldProposalDetails
     Public Function GetOldSanctionData(Optional ByVal psVillageId As String = "", Optional ByVal piYear As Integer = -1, Optional ByVal mdPlotAreaFrom As Double = 0, Optional ByVal mdPlotAreaTo As Double = 0) As DataSet
         Dim lsSql As String
         Try
-            lsSql = "Select OP.Id, VillegeId, VillageName, SurveyNo, CtsSurveyNo, Developer, ArchitectName, PlotArea,RoadArea,TDRArea,TotalArea,NetPlotArea, MainCC, LastCC,PartOrFullCC,Remark, BuildingCount,FloorCount,FlatCount,ShopCount, SanctionDate, YEAR(SanctionDate) as Year From OldProposalDetails OP Inner Join OldProposalBuildingDetails OB On OP.Id=OB.ProposalId Where 1=1 "
+            lsSql = "Select OP.Id, VillegeId, VillageName, SurveyNo, CtsSurveyNo, Developer, ArchitectName, PlotArea,RoadArea,TDRArea,TotalArea,NetPlotArea, MainCC, LastCC,PartOrFullCC,Remark, BuildingCount,FloorCount,FlatCount,ShopCount, ApprovedOn as SanctionDate, YEAR(ApprovedOn) as Year From OldProposalDetails OP Inner Join OldProposalBuildingDetails OB On OP.Id=OB.ProposalId Where 1=1 "
             If Trim(psVillageId) <> "" Then
                 ' psVillageId is a comma-separated list of numeric ids. A non-numeric entry throws
                 ' in ToIdList and ends in the catch below.
@@ -353,7 +353,7 @@ Public Class vOldProposalDetails
                 lsSql = lsSql & " And PlotArea <=" & mdPlotAreaTo
             End If
             If piYear <> -1 Then
-                lsSql = lsSql & " And YEAR(SanctionDate)= " & piYear
+                lsSql = lsSql & " And YEAR(ApprovedOn)= " & piYear
             End If
             lsSql = lsSql & "  Order By OP.Id "
             GetOldSanctionData = GetData(lsSql)
