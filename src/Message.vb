@@ -360,6 +360,7 @@ Public Class Message
 
         'Delete attachments for that message
         DeleteAttachments()
+        Dim lThread As VThread = Thread ' read while the message row still names its thread
         Dim sSql As String = "DELETE FROM Message WHERE MsgId = " & Convert.ToString(LeafID)
         clsDataAccessFunctions.DeleteData(sSql, "DataSource")
 
@@ -988,8 +989,9 @@ Public Class Message
         With rsDataAccess
             If Not .Rows.Count = 0 Then
                 For Each pyRow In .Rows
-                    Init_Msg(pyRow)
-                    pyColl.Add(Me, LeafID)
+                    Dim lMessage As New Message
+                    lMessage.Init_Msg(pyRow)
+                    pyColl.Add(lMessage, lMessage.LeafID)
                 Next
             End If
         End With

@@ -251,8 +251,8 @@ Public Class VMsgDocument
         Document.FlowSequence = pyDRow("FlowSequence")
         'Ini Message Object
 
-        GetRowForHistory(Document)
         Init_Msg(pyDRow)
+        GetRowForHistory(Document)
 
     End Sub
     Public Shared Function GetMessageDocumentDetail(Optional ByVal piMsgTypId As Integer = -1, _

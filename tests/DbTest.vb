@@ -28,12 +28,30 @@ Public MustInherit Class DbTest
     End Function
 
     ''' <summary>
-    ''' A document message of class 6, subclass 1, made as a caller makes one.
+    ''' A document message of class 6, subclass 1, made as a caller makes one, with piFlows new
+    ''' flows and the attachments given.
     ''' </summary>
-    Protected Shared Function NewDocument(ByVal psSubject As String, Optional ByVal pbtType As Byte = 3) As VMsgDocument
-        Dim loDoc As New VMsgDocument With {.Subject = psSubject, .MsgBody = "Body of " & psSubject}
-        loDoc.CreateDocumentByType(pbtType, 0)
+    Protected Shared Function NewDocument(ByVal psSubject As String, ByVal piFlows As Integer,
+                                          ByVal ParamArray poAttachments() As Attachment) As VMsgDocument
+        Dim loDoc As New VMsgDocument With {.Subject = psSubject, .MsgBody = "Body of " & psSubject, .Remarks = "Remarks on " & psSubject}
+        For i As Integer = 1 To piFlows
+            loDoc.MessageFlows.Add(New CSWorkFlow.VMsgFlow)
+        Next
+        loDoc.Attachments.AddRange(poAttachments)
+        loDoc.CreateDocumentByType(clsMsgCommon.MsgType.Document, 0)
         Assert.Null(loDoc.VErr)
         Return loDoc
     End Function
+
+    Protected Shared Function NewAttachment(ByVal psName As String, ByVal piOrder As Short, Optional ByVal psFolder As String = "docs") As Attachment
+        Return New Attachment With {.Attachment = "files/" & psName, .AttachedFileName = psName, .AttachSize = 100 * piOrder,
+                                    .Extension = IO.Path.GetExtension(psName).TrimStart("."c), .AttachOrder = piOrder,
+                                    .AttachedOn = #1/1/2024#.AddMinutes(piOrder), .FolderName = psFolder, .Remarks = ""}
+    End Function
+
+    Protected Shared Sub AddTarget(ByVal piMsgId As Integer, ByVal piFlowId As Integer, ByVal piTargetId As Integer,
+                                   ByVal piPostId As Integer, ByVal piResponderActive As Integer)
+        Sql("INSERT INTO Message_Flow_Target(MsgId, FlowId, TargetClsId, TargetSubClsId, TargetId, TargetPostID, ResponderActive) " &
+            "VALUES (@p0, @p1, 4, 1, @p2, @p3, @p4)", piMsgId, piFlowId, piTargetId, piPostId, piResponderActive)
+    End Sub
 End Class

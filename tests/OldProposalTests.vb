@@ -31,7 +31,7 @@ Public Class OldProposalTests
         loChanged.Update(liFirst)
 
         ' A proposal kept as a message of the proposal system, in a village of RECORD$LOCATION.
-        Dim loDoc As VMsgDocument = NewDocument("Proposal as message")
+        Dim loDoc As VMsgDocument = NewDocument("Proposal as message", 0)
         Sql("INSERT INTO RECORD$LOCATION(LocationId, LocationName) VALUES (30, 'Aundh Gaon')")
         Sql("INSERT INTO ELLANO_TemplateProposals(ProposalID, DocId, PlotNo, CTSNo, ApplicantName, ArchitectTypeName, PlotArea, CaseTrack, BCPNO, TempNo, AreaCode) " &
             "VALUES (77, @p0, 'P-1', 'cts-155', 'Sahil', 'JOSHI AND SONS', 300, 'BP', 'BCP/7', 'T/7', 30)", loDoc.LeafID)
