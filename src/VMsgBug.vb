@@ -385,13 +385,13 @@ Public Class VMsgBug
             .TypeID = pyDRow("MsgTypId")
             .SubTypeID = pyDRow("MsgSubTypId")
 
-            .LeafID = pyDRow("BugId")
             .Number = pyDRow("MsgNumber")
             .AssignDate = pyDRow("AssignDate")
             .ExpectedResolution = pyDRow("ExpectedResolution")
             .ActualDuration = pyDRow("ActualDuration")
             .Status = pyDRow("Status")
             .Goal = pyDRow("Goal")
+            .LeafID = pyDRow("BugId")
 
             .Subject = pyDRow("Subject")
             .State = pyDRow("State")
