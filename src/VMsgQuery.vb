@@ -156,11 +156,11 @@ Partial Public Class VMsgQuery
                     "Locked, Replied) VALUES (" & _
                     lsQryId & ", " & _
                     "" & _
-                    lyRow("") & ", " & _
-                    CStr(lyRow("")) & ", " & _
-                    CStr(lyRow("")) & ", " & _
-                    clsMsgCommon.GetBoolVal(CBool(lyRow(""))) & ", " & _
-                    clsMsgCommon.GetBoolVal(CBool(lyRow(""))) & ")" & vbCrLf
+                    lyRow("ResponderClsId") & ", " & _
+                    CStr(lyRow("ResponderSubClsId")) & ", " & _
+                    CStr(lyRow("ResponderId")) & ", " & _
+                    clsMsgCommon.GetBoolVal(CBool(lyRow("Locked"))) & ", " & _
+                    clsMsgCommon.GetBoolVal(CBool(lyRow("Replied"))) & ")" & vbCrLf
             Next
             ' Was there any update SQL's ?
             If Trim(lsSql) <> "" Then
