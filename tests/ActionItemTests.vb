@@ -11,10 +11,6 @@ Public Class ActionItemTests
         Return loAction
     End Function
 
-    Private Shared Function Ids(ByVal poTable As DataTable) As IEnumerable(Of Integer)
-        Return poTable.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("MsgId"))).OrderBy(Function(i) i)
-    End Function
-
     <Fact>
     Public Sub ActionItemsAreCreatedReadUpdatedListedAndDeleted()
         NewDocument("Not an action", 0)
@@ -39,14 +35,14 @@ Public Class ActionItemTests
         Assert.Equal(#4/9/2024 11:00#, loStored.VisitedOn)
         Assert.Equal("Plot 2", New Message(loSecond.LeafID).Subject)
 
-        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, Ids(VMsgActionItem.GetMessageActionItem()))
-        Assert.Equal({loFirst.LeafID}, Ids(VMsgActionItem.GetMessageActionItem(pdtStartDateFrom:=#4/1/2024#, pdtStartDateTo:=#4/8/2024 10:00#)))
-        Assert.Equal({loSecond.LeafID}, Ids(VMsgActionItem.GetSiteVisitActionItem(pdtStartDateFrom:=#4/2/2024#)))
-        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, Ids(VMsgActionItem.GetSiteVisitActionItem(plSrcId:=601, psState:="1")))
+        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, MsgIds(VMsgActionItem.GetMessageActionItem()))
+        Assert.Equal({loFirst.LeafID}, MsgIds(VMsgActionItem.GetMessageActionItem(pdtStartDateFrom:=#4/1/2024#, pdtStartDateTo:=#4/8/2024 10:00#)))
+        Assert.Equal({loSecond.LeafID}, MsgIds(VMsgActionItem.GetSiteVisitActionItem(pdtStartDateFrom:=#4/2/2024#)))
+        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, MsgIds(VMsgActionItem.GetSiteVisitActionItem(plSrcId:=601, psState:="1")))
 
         loFirst.Delete()
         Assert.Null(loFirst.VErr)
-        Assert.Equal({loSecond.LeafID}, Ids(VMsgActionItem.GetMessageActionItem()))
+        Assert.Equal({loSecond.LeafID}, MsgIds(VMsgActionItem.GetMessageActionItem()))
         Assert.Equal(0, Count("Message$ActionItem", "ActionId = @p0", loFirst.LeafID))
     End Sub
 
@@ -62,14 +58,14 @@ Public Class ActionItemTests
 
         Dim loData As DataTable = VMsgActionItem.GetSiteActionData(plActionMode:=VMsgActionItem.Action_Mode.INVITATION)
         Assert.Equal({22}, loData.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("PROPOSALID"))))
-        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, Ids(VMsgActionItem.GetSiteActionData(plSrcId:=601)))
+        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, MsgIds(VMsgActionItem.GetSiteActionData(plSrcId:=601)))
 
-        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, Ids(VMsgActionItem.B_GetMessageActionItem()))
+        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, MsgIds(VMsgActionItem.B_GetMessageActionItem()))
         Dim loVisits As DataTable = VMsgActionItem.B_GetMessageActionItem(psSiteVisitStatus:="1", pdtDueDateFrom:=#4/1/2024#, pdtDueDateTo:=#4/5/2024#)
-        Assert.Equal({loFirst.LeafID}, Ids(loVisits))
+        Assert.Equal({loFirst.LeafID}, MsgIds(loVisits))
         Assert.Equal({"Rao", "North gate", "411007"}, {CStr(loVisits.Rows(0)("OwnerName")), CStr(loVisits.Rows(0)("Field1")), CStr(loVisits.Rows(0)("PinCode"))})
         Assert.Equal("", CStr(VMsgActionItem.B_GetMessageActionItem(psSiteVisitStatus:="3").Rows(0)("Field1")))
-        Assert.Equal({loFirst.LeafID}, Ids(VMsgActionItem.B_GetMessageActionItem(pdtDueDateFrom:=#4/5/2024 20:00#, pdtDueDateTo:=#4/5/2024 8:00#)))
-        Assert.Equal({loSecond.LeafID}, Ids(VMsgActionItem.B_GetMessageActionItem(pdtDueDateFrom:=#4/6/2024 10:00#, pdtDueDateTo:=#4/6/2024#)))
+        Assert.Equal({loFirst.LeafID}, MsgIds(VMsgActionItem.B_GetMessageActionItem(pdtDueDateFrom:=#4/5/2024 20:00#, pdtDueDateTo:=#4/5/2024 8:00#)))
+        Assert.Equal({loSecond.LeafID}, MsgIds(VMsgActionItem.B_GetMessageActionItem(pdtDueDateFrom:=#4/6/2024 10:00#, pdtDueDateTo:=#4/6/2024#)))
     End Sub
 End Class

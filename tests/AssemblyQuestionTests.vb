@@ -33,16 +33,15 @@ Public Class AssemblyQuestionTests
         Assert.Equal(0, VMsgQueryLAQ.GetThreadIdByLetterNo("L/2"))
 
         Dim loList As New VMsgQueryLAQ
-        Dim Ids = Function(poTable As DataTable) poTable.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("MsgId"))).OrderBy(Function(i) i)
-        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, Ids(loList.GetMessageLAQ()))
-        Assert.Equal({loSecond.LeafID}, Ids(loList.GetMessageLAQ(psTehsilCode:="13, '14'")))
-        Assert.Equal({loFirst.LeafID}, Ids(loList.GetMessageLAQ(psHouseNo:="1", psSessionType:="1")))
-        Assert.Equal({loFirst.LeafID}, Ids(loList.GetMessageLAQ(psLAQYear:="2022,2023")))
-        Assert.Equal({loSecond.LeafID}, Ids(loList.GetMessageLAQ(piIsReply:=1)))
+        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, MsgIds(loList.GetMessageLAQ()))
+        Assert.Equal({loSecond.LeafID}, MsgIds(loList.GetMessageLAQ(psTehsilCode:="13, '14'")))
+        Assert.Equal({loFirst.LeafID}, MsgIds(loList.GetMessageLAQ(psHouseNo:="1", psSessionType:="1")))
+        Assert.Equal({loFirst.LeafID}, MsgIds(loList.GetMessageLAQ(psLAQYear:="2022,2023")))
+        Assert.Equal({loSecond.LeafID}, MsgIds(loList.GetMessageLAQ(piIsReply:=1)))
 
         loFirst.Delete()
         Assert.Null(loFirst.VErr)
-        Assert.Equal({loSecond.LeafID}, Ids(loList.GetMessageLAQ()))
+        Assert.Equal({loSecond.LeafID}, MsgIds(loList.GetMessageLAQ()))
         Assert.Equal(0, Count("Message$Query", "QryId = @p0", loFirst.LeafID))
     End Sub
 

@@ -33,14 +33,13 @@ Public Class BugTests
         Assert.Equal({"Closed", "Reword"}, {loStored.Status, loStored.Goal})
         Assert.Equal(3L, loStored.ActualDuration)
 
-        Dim Ids = Function(poTable As DataTable) poTable.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("MsgId"))).OrderBy(Function(i) i)
-        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, Ids(VMsgBug.GetMessageBug()))
-        Assert.Equal({loSecond.LeafID}, Ids(VMsgBug.GetMessageBug(psState:="3, '9'")))
-        Assert.Equal({loFirst.LeafID}, Ids(VMsgBug.GetMessageBug(psCategoryID:="8,10", psState:="1")))
+        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, MsgIds(VMsgBug.GetMessageBug()))
+        Assert.Equal({loSecond.LeafID}, MsgIds(VMsgBug.GetMessageBug(psState:="3, '9'")))
+        Assert.Equal({loFirst.LeafID}, MsgIds(VMsgBug.GetMessageBug(psCategoryID:="8,10", psState:="1")))
 
         loFirst.Delete()
         Assert.Null(loFirst.VErr)
-        Assert.Equal({loSecond.LeafID}, Ids(VMsgBug.GetMessageBug()))
+        Assert.Equal({loSecond.LeafID}, MsgIds(VMsgBug.GetMessageBug()))
         Assert.Equal(0, Count("Message", "MsgId = @p0", loFirst.LeafID))
     End Sub
 

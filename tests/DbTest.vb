@@ -23,6 +23,13 @@ Public MustInherit Class DbTest
         Return If(loSet.Tables.Count = 0, Nothing, loSet.Tables(0))
     End Function
 
+    ''' <summary>
+    ''' The message ids of a list, each once, in ascending order.
+    ''' </summary>
+    Protected Shared Function MsgIds(ByVal poTable As DataTable) As Integer()
+        Return poTable.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("MsgId"))).Distinct().OrderBy(Function(i) i).ToArray()
+    End Function
+
     Protected Shared Function Count(ByVal psTable As String, ByVal psWhere As String, ByVal ParamArray pvValues() As Object) As Integer
         Return CInt(Sql("SELECT count(*) FROM " & psTable & " WHERE " & psWhere, pvValues).Rows(0)(0))
     End Function

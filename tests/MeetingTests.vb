@@ -16,12 +16,11 @@ Public Class MeetingTests
         Dim liSecond As Integer = NewMeeting("Hearing", 9, clsMsgCommon.MsgState.Closed, #2/15/2024 10:00#)
         NewDocument("Not a meeting", 0)
         Dim loMeetings As New VMsgMeeting
-        Dim Ids = Function(poTable As DataTable) poTable.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("MsgId"))).OrderBy(Function(i) i)
 
-        Assert.Equal({liFirst, liSecond}, Ids(loMeetings.GetMessageMeetings(piMsgTypId:=9)))
-        Assert.Equal({liSecond}, Ids(loMeetings.GetMessageMeetings(9, 0, "10, '11'")))
-        Assert.Equal({liFirst}, Ids(loMeetings.GetMessageMeetings(9, pdtFromDate:=#2/1/2024 10:00#, pdtToDate:=#2/14/2024#)))
-        Assert.Equal({liSecond}, Ids(loMeetings.GetMessageMeetings(9, pdtFromDate:=#2/1/2024 10:01#)))
+        Assert.Equal({liFirst, liSecond}, MsgIds(loMeetings.GetMessageMeetings(piMsgTypId:=9)))
+        Assert.Equal({liSecond}, MsgIds(loMeetings.GetMessageMeetings(9, 0, "10, '11'")))
+        Assert.Equal({liFirst}, MsgIds(loMeetings.GetMessageMeetings(9, pdtFromDate:=#2/1/2024 10:00#, pdtToDate:=#2/14/2024#)))
+        Assert.Equal({liSecond}, MsgIds(loMeetings.GetMessageMeetings(9, pdtFromDate:=#2/1/2024 10:01#)))
         Assert.Equal("Agenda", CStr(loMeetings.GetMessageMeetings(9).Rows(0)("messagebody")))
     End Sub
 

@@ -65,12 +65,11 @@ Public Class QueryTests
         AddTarget(loSecond.LeafID, CType(loSecond.MessageFlows(0), CSWorkFlow.VMsgFlow).FlowId, 70, 700, 1)
         Sql("UPDATE Message$Bug SET Category = 'UI' WHERE BugId = @p0", loFirst.LeafID)
         Dim loQueries As New VMsgQuery
-        Dim Ids = Function(poTable As DataTable) poTable.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("MsgId"))).Distinct().OrderBy(Function(i) i)
 
-        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, Ids(loQueries.GetMessageQueries()))
-        Assert.Equal({loFirst.LeafID}, Ids(loQueries.GetMessageQueries(psState:="2, 5")))
-        Assert.Equal({loSecond.LeafID}, Ids(loQueries.GetMessageQueries(plTargetId:=70, psResponderActive:="1")))
-        Assert.Equal({loFirst.LeafID}, Ids(loQueries.GetMessageQueries(psMsgCategoryType:="UI", psCategoryID:="8")))
+        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, MsgIds(loQueries.GetMessageQueries()))
+        Assert.Equal({loFirst.LeafID}, MsgIds(loQueries.GetMessageQueries(psState:="2, 5")))
+        Assert.Equal({loSecond.LeafID}, MsgIds(loQueries.GetMessageQueries(plTargetId:=70, psResponderActive:="1")))
+        Assert.Equal({loFirst.LeafID}, MsgIds(loQueries.GetMessageQueries(psMsgCategoryType:="UI", psCategoryID:="8")))
 
         Dim loInbox As New VMsgQuery With {.ClassID = 6, .SubClassID = 1, .Subject = "Inbox", .CreationDate = #7/3/2024 16:00#}
         loInbox.Attachments.Add(NewAttachment("reply.pdf", 1))
@@ -83,7 +82,7 @@ Public Class QueryTests
 
         Dim loDay As DataTable = loQueries.GetInboxMessage(pdtMsgCreateDtFrom:=#7/2/2024 12:00#, pdtMsgCreateDtTo:=#7/3/2024 8:00#)
         Assert.Equal({"annex.pdf", "reply.pdf"}, loDay.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("AttachedFileName"))).OrderBy(Function(s) s))
-        Assert.Equal({loInbox.LeafID, loOlder.LeafID}, Ids(loQueries.GetInboxMessage(piMsgTypId:=0, pdtMsgCreateDtFrom:=#7/1/2024#, pdtMsgCreateDtTo:=#7/3/2024#)))
-        Assert.Equal({loOlder.LeafID}, Ids(loQueries.GetInboxMessageByID(loOlder.LeafID)))
+        Assert.Equal({loInbox.LeafID, loOlder.LeafID}, MsgIds(loQueries.GetInboxMessage(piMsgTypId:=0, pdtMsgCreateDtFrom:=#7/1/2024#, pdtMsgCreateDtTo:=#7/3/2024#)))
+        Assert.Equal({loOlder.LeafID}, MsgIds(loQueries.GetInboxMessageByID(loOlder.LeafID)))
     End Sub
 End Class
