@@ -617,6 +617,7 @@ Public Class Message
             .CategoryId = payRow("CategoryId")
             .LeafID = payRow("MsgId")
             .PrvMsgId = payRow("PrevMsgId")
+            .MsgSrcClsId = payRow("MsgSrcClsId")
             .MsgSrcId = payRow("MsgSrcId")
             .MsgSrcPostId = payRow("MsgSrcPostId")
 
@@ -695,17 +696,21 @@ Public Class Message
     End Function
     Private Function CreateAttachments()
         Dim lAttachment As Attachment
-        For Each lAttachment In Me.Attachments
+        For i As Integer = 0 To Me.Attachments.Count - 1
+            lAttachment = Me.Attachments(i)
             lAttachment.MsgId = LeafID
             lAttachment.Create()
+            Me.Attachments(i) = lAttachment
         Next
     End Function
     Private Function UpdateAttachments()
         Dim lAttachment As Attachment
-        For Each lAttachment In Me.Attachments
+        For i As Integer = 0 To Me.Attachments.Count - 1
+            lAttachment = Me.Attachments(i)
             If lAttachment.MsgId = 0 Then
                 lAttachment.MsgId = LeafID
                 lAttachment.Create()
+                Me.Attachments(i) = lAttachment
             End If
         Next
     End Function

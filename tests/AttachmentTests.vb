@@ -39,4 +39,12 @@ Public Class AttachmentTests
         Assert.Equal(1, CInt(Attachment.GetAllAttachmentCount(liMsg)))
         Assert.Equal(1, Count("Message_Flow_Attachments", "MsgId <> @p0", liMsg))
     End Sub
+
+    <Fact>
+    Public Sub AttachmentWithNoFolderIsNotCounted()
+        Dim loNoFolder As Attachment = NewAttachment("a.pdf", 1)
+        loNoFolder.FolderName = Nothing
+        Dim loDoc As VMsgDocument = NewDocument("Doc", 0, loNoFolder, NewAttachment("b.pdf", 2, "letters"))
+        Assert.Equal(1, CInt(Attachment.GetAttachmentCount(loDoc.LeafID)))
+    End Sub
 End Class

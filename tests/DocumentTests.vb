@@ -40,6 +40,19 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub UpdateOfTheCreatingObjectCreatesOnlyTheAttachmentsAddedSince()
+        Dim loDoc As VMsgDocument = NewDocument("Plan", 0, NewAttachment("plan.pdf", 1), NewAttachment("site.dwg", 2))
+        loDoc.Remarks = "checked"
+        loDoc.Update()
+        Assert.Equal(2, Count("Message_Flow_Attachments", "MsgId = @p0", loDoc.LeafID))
+
+        loDoc.Attachments.Add(NewAttachment("notice.pdf", 3))
+        loDoc.Update()
+        loDoc.Update()
+        Assert.Equal({"notice.pdf", "plan.pdf", "site.dwg"}, Sql("SELECT AttachedFileName FROM Message_Flow_Attachments ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
     Public Sub RefusedCreateLeavesNoRowAndFillsVErr()
         NewDocument("Kept", 0)
         Dim loBad As Attachment = NewAttachment("bad.pdf", 1)

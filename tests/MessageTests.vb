@@ -40,6 +40,20 @@ Public Class MessageTests
     End Sub
 
     <Fact>
+    Public Sub SourceClassIsReadAndKeptByMarkDelete()
+        Sql("INSERT INTO OrgPerson__Info(Id, ClsId, Name) VALUES (77, 9, 'Office')")
+        NewDocument("Other", 0)
+        Dim loDoc As New VMsgDocument With {.Subject = "From an office", .MsgSrcClsId = 9, .MsgSrcId = 77}
+        loDoc.CreateDocumentByType(clsMsgCommon.MsgType.Document, 0)
+        Dim loMsg As New Message(loDoc.LeafID)
+        Assert.Equal(9L, loMsg.MsgSrcClsId)
+
+        loMsg.MarkDelete(True)
+        clsMsgCommon.CommitTransaction(ModVariables.mbIsTransactionOn)
+        Assert.Equal({9, 77}, Sql("SELECT MsgSrcClsId, MsgSrcId FROM Message WHERE MsgId = @p0", loDoc.LeafID).Rows(0).ItemArray.Select(Function(v) CInt(v)))
+    End Sub
+
+    <Fact>
     Public Sub OneFieldUpdatersWriteTheirFieldOfTheirMessageOnly()
         Dim loOther As VMsgDocument = NewDocument("Other", 0)
         Dim loDoc As VMsgDocument = NewDocument("Doc", 1, NewAttachment("a.pdf", 1))
