@@ -746,18 +746,18 @@ Public Class Message
             pyRow = HistTable.NewRow
             pyRow.BeginEdit()
 
-            pyRow("MsgId") = LeafID
+            pyRow("MsgId") = pyMsg.LeafID
             pyRow("ActionDate") = Today
             pyRow("ActionByClsId") = 0
             pyRow("ActionBySubClsId") = 0
             pyRow("ActionById") = 0
             pyRow("ActionType") = 0
-            pyRow("Remarks") = MsgBody
-            pyRow("State") = State
+            pyRow("Remarks") = pyMsg.MsgBody
+            pyRow("State") = pyMsg.State
 
-            pyRow("CategoryId") = CategoryId
-            pyRow("Resolved") = Resolved
-            pyRow("OriginatorActive") = OriginatorActive
+            pyRow("CategoryId") = pyMsg.CategoryId
+            pyRow("Resolved") = pyMsg.Resolved
+            pyRow("OriginatorActive") = pyMsg.OriginatorActive
 
             pyRow.EndEdit()
             pyMsg.MessageRow = pyRow

@@ -311,6 +311,7 @@ Public Class VMsgActionItem
 
     Private Sub IniActionItem(ByVal ActionItem As VMsgActionItem, ByVal pyDRow As DataRow)
         With ActionItem
+            .Init_Msg(pyDRow)
             .ActionID = CType(pyDRow("ActionID"), Long)
             .ActionGrade = CType(pyDRow("ActionGrade"), Integer)
             .ActionMode = CType(pyDRow("ActionMode"), Integer)
@@ -514,6 +515,7 @@ Public Class VMsgActionItem
             .Append(",MF.FlowOrder,MF.OriginatorState,MF.ResponderState,MF.PrevFlowId ") _
             .Append("FROM Message Msg ") _
             .Append("INNER JOIN Message$ActionItem MsgActionItem ON Msg.MsgId = MsgActionItem.ActionId ") _
+            .Append("LEFT OUTER JOIN CategoryMapping CM ON Msg.CategoryId = CM.CategoryID ") _
             .Append("LEFT OUTER JOIN Message_Flow MF ON Msg.MsgID = MF.MsgID ") _
             .Append("LEFT OUTER JOIN Message_Flow_Target MT ON Msg.MsgID = MT.MsgID AND MF.FlowId = MT.FlowId ") _
             .Append("WHERE MsgClsId = 6 AND MsgSubClsId = 1 ")
@@ -729,6 +731,7 @@ Public Class VMsgActionItem
             .Append(",IsNull(Field6,'') as Field6, IsNull(Field7,'') as Field7, IsNull(PinCode,'') as PinCode, BP.ProposalId, ") _
             .Append(" PS.Duedate, PS.VisitedOn, PS.Status as SiteVisitStatus FROM Message Msg ") _
             .Append("INNER JOIN Message$ActionItem MsgActionItem ON Msg.MsgId = MsgActionItem.ActionId ") _
+            .Append("LEFT OUTER JOIN CategoryMapping CM ON Msg.CategoryId = CM.CategoryID ") _
             .Append("INNER JOIN B_ProjectSiteVisits PS ON PS.ActionId = MsgActionItem.ActionId ") _
             .Append("INNER JOIN B_ProjectDetails BP ON  BP.ProposalId  = PS.ProposalID ") _
             .Append("LEFT OUTER JOIN B_SiteInformation SI ON SI.ProposalId = BP.ProposalId ") _

@@ -6,6 +6,13 @@ Public Class VMsgMeeting
 
     Public VErr As VError
 
+    Public Sub New()
+        ClassID = 6
+        SubClassID = 1
+        TypeID = 0
+        SubTypeID = 0
+    End Sub
+
 #Region "Interface Functions"
 
     Public Sub Dispose() Implements IDisposable.Dispose

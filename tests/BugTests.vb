@@ -29,6 +29,7 @@ Public Class BugTests
         loOther.ActualDuration = 3
         loOther.Update()
         Assert.Null(loOther.VErr)
+        Assert.Equal(0, Count("Message_History", "1 = 1"))
         Dim loStored As VMsgBug = New VMsgBug().GetBugById(loSecond.LeafID)
         Assert.Equal({"Closed", "Reword"}, {loStored.Status, loStored.Goal})
         Assert.Equal(3L, loStored.ActualDuration)

@@ -3,7 +3,7 @@ Public Class MeetingTests
 
     Private Shared Function NewMeeting(ByVal psSubject As String, ByVal pbtType As Byte, ByVal penState As clsMsgCommon.MsgState,
                                        ByVal pdtCreated As Date) As Integer
-        Dim loMeeting As New VMsgMeeting With {.ClassID = 6, .SubClassID = 1, .Subject = psSubject, .State = penState,
+        Dim loMeeting As New VMsgMeeting With {.Subject = psSubject, .State = penState,
                                                .CreationDate = pdtCreated, .MsgBody = "Agenda"}
         loMeeting.CreateMeetingByType(pbtType, 0)
         Assert.Null(loMeeting.VErr)
