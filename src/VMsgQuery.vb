@@ -7,8 +7,8 @@ Partial Public Class VMsgQuery
     Implements IDisposable
 
     ''' <summary>
-    ''' Set by the caller after it edits responder state, and kept apart from the base StateChanged
-    ''' flag that UpdateQueryWithNoTransaction checks.
+    ''' Set by the caller after it edits responder state; UpdateQueryWithNoTransaction then rewrites
+    ''' the responders, as it does when the base StateChanged flag is set.
     ''' </summary>
     Private mbStateChanged As Boolean
     Private mState As DataTable
@@ -17,7 +17,10 @@ Partial Public Class VMsgQuery
     Public VErr As CoServer.VError
 
     Public Sub New()
-
+        ClassID = 6
+        SubClassID = 1
+        TypeID = 0
+        SubTypeID = 0
     End Sub
 
     ''' <summary>
@@ -248,8 +251,8 @@ ErrHand:
         Try
             lsSql = "UPDATE Message$Query SET "
 
-            ' Responder rows are rewritten only when the state is flagged as changed.
-            If StateChanged Then
+            ' Responder rows are rewritten only when the state or the responder state is flagged as changed.
+            If StateChanged Or QueryStateChanged Then
                 UpdateResponders()
             End If
 

@@ -502,6 +502,7 @@ Public Class VMsgQueryLAQ
         pyLAQ.SubTypeID = pyDRow.Item("MsgSubTypId")
 
         pyLAQ.LeafID = pyDRow.Item("LAQQryId")
+        pyLAQ.IsReply = pyDRow.Item("IsReply")
         pyLAQ.LAQNo = pyDRow.Item("LAQNo")
         pyLAQ.TehsilCode = pyDRow.Item("TehsilCode")
         pyLAQ.HouseNo = pyDRow.Item("HouseNo")

@@ -20,11 +20,11 @@ Public Class AssemblyQuestionTests
         Dim loRead As VMsgQueryLAQ = New VMsgQueryLAQ().GetLAQById(loSecond.LeafID)
         Assert.Equal({"Question L/2", "LAQ-L/2", "L/2", "Desk 4"}, {loRead.Subject, loRead.LAQNo, loRead.LetterNo, loRead.Section_Desk})
         Assert.Equal({12, 2, 2, 2024}, {loRead.TehsilCode, loRead.HouseNo, CInt(loRead.SessionType), loRead.LAQYear})
+        Assert.True(loRead.IsReply)
         Assert.Null(New VMsgQueryLAQ().GetLAQById(99))
 
         loRead.TehsilCode = 13
         loRead.LetterNo = "L/2-A"
-        loRead.IsReply = True
         loRead.Update()
         Assert.Null(loRead.VErr)
         Dim loStored As VMsgQueryLAQ = New VMsgQueryLAQ().GetLAQById(loSecond.LeafID)

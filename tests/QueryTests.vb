@@ -24,7 +24,7 @@ Public Class QueryTests
             loState.Columns.Add(lsColumn)
         Next
         loState.Rows.Add(4, 1, 90, True, True)
-        Dim loQuery As New VMsgQuery With {.ClassID = 6, .SubClassID = 1, .Subject = "Why the setback?", .IsReply = True, .QueryState = loState}
+        Dim loQuery As New VMsgQuery With {.Subject = "Why the setback?", .IsReply = True, .QueryState = loState}
         loQuery.CreateQuery()
         clsMsgCommon.CommitTransaction(ModVariables.mbIsTransactionOn)
         Assert.Equal(liId, loQuery.LeafID)
@@ -41,7 +41,7 @@ Public Class QueryTests
             loRead.QueryState.Rows.Remove(loRow)
         Next
         loRead.QueryState.Rows(0)("Locked") = 0
-        loRead.StateChanged = True
+        loRead.QueryStateChanged = True
         loRead.IsReply = False
         loRead.Update()
         clsMsgCommon.CommitTransaction(ModVariables.mbIsTransactionOn)
@@ -71,12 +71,12 @@ Public Class QueryTests
         Assert.Equal({loSecond.LeafID}, MsgIds(loQueries.GetMessageQueries(plTargetId:=70, psResponderActive:="1")))
         Assert.Equal({loFirst.LeafID}, MsgIds(loQueries.GetMessageQueries(psMsgCategoryType:="UI", psCategoryID:="8")))
 
-        Dim loInbox As New VMsgQuery With {.ClassID = 6, .SubClassID = 1, .Subject = "Inbox", .CreationDate = #7/3/2024 16:00#}
+        Dim loInbox As New VMsgQuery With {.Subject = "Inbox", .CreationDate = #7/3/2024 16:00#}
         loInbox.Attachments.Add(NewAttachment("reply.pdf", 1))
         loInbox.Attachments.Add(NewAttachment("annex.pdf", 2))
         loInbox.CreateQuery()
         clsMsgCommon.CommitTransaction(ModVariables.mbIsTransactionOn)
-        Dim loOlder As New VMsgQuery With {.ClassID = 6, .SubClassID = 1, .Subject = "Older", .CreationDate = #7/1/2024 9:00#}
+        Dim loOlder As New VMsgQuery With {.Subject = "Older", .CreationDate = #7/1/2024 9:00#}
         loOlder.CreateQuery()
         clsMsgCommon.CommitTransaction(ModVariables.mbIsTransactionOn)
 
