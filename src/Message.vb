@@ -207,7 +207,7 @@ Public Class Message
             Dim bTxInitiated As Boolean = clsMsgCommon.BeginTransaction
 
             CreateMsgWithNoTransaction()
-
+            Return Me
         Catch Ex As Exception
             clsFunctions.ErrorLog(Today, "Message", "Message", "CreateMessage", Ex.Message)
             Err.Raise(Err.Number, Err.Source, Err.Description)
@@ -284,9 +284,7 @@ Public Class Message
                     sSql.Append("PrevMsgId =0, ")
                 End If
                 sSql.Append("MsgPriority=").Append(Priority).Append(", ")
-                If Resolved Then
-                    sSql.Append(" Resolved = ").Append(clsMsgCommon.GetBoolVal(Resolved)).Append(", ")
-                End If
+                sSql.Append(" Resolved = ").Append(clsMsgCommon.GetBoolVal(Resolved)).Append(", ")
                 sSql.Append("OriginatorActive = ").Append(OriginatorActive).Append(", ")
 
                 sSql.Append(" MsgMedium = ").Append(clsFunctions.GetQuote(MessageMedium, False)).Append(", ")

@@ -37,6 +37,10 @@ Public Class MessageTests
 
         Call New Message(liSecond).ResolveThread(True)
         Assert.Equal(2, Count("Message", "Resolved = 1"))
+        Dim loReopened As New Message(liFirst) With {.Resolved = False, .MessageManagementChanged = True}
+        loReopened.Update()
+        clsMsgCommon.CommitTransaction(ModVariables.mbIsTransactionOn)
+        Assert.Equal(1, Count("Message", "Resolved = 1"))
     End Sub
 
     <Fact>
