@@ -146,7 +146,7 @@ Public Structure Attachment
             ") VALUES (" & MsgId & ", " & _
                         IIf(FlowId = 0, "NULL", FlowId) & ", " & _
                         GetQuote(Attachment) & ", " & _
-                        AttachSize & "," & _
+                        AttachSize.ToString(Globalization.CultureInfo.InvariantCulture) & "," & _
                         GetQuote(Extension) & "," & _
                         AttachedBy & "," & _
                         GetQuote(AttachedOn) & "," & _
@@ -423,7 +423,6 @@ Public Structure Attachment
             dsReturn = GetData(sSQL, , , "DataSource")
             Return dsReturn
         Catch ex As Exception
-            RollBackTrans(True, "DataSource")
             ErrorLog(Today, "CSMsgFlow", "Attachment", "GetDetailsByAtatchedId", ex.Message)
         End Try
 
