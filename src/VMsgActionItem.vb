@@ -417,6 +417,10 @@ Public Class VMsgActionItem
             strSql.Append(" AND MT.ResponderActive IN (").Append(clsFunctions.GetQuoteForIn(psResponderActive)).Append(") ")
         End If
 
+        If piRating <> -1 Then
+            strSql.Append(" AND Msg.Rating = ").Append(piRating)
+        End If
+
         If piPriority <> -1 Then
             strSql.Append(" AND Msg.MsgPriority = ").Append(piPriority)
         End If
@@ -556,6 +560,10 @@ Public Class VMsgActionItem
 
         If psResponderActive <> "" Then
             strSql.Append(" AND MT.ResponderActive IN (").Append(clsFunctions.GetQuoteForIn(psResponderActive)).Append(") ")
+        End If
+
+        If piRating <> -1 Then
+            strSql.Append(" AND Msg.Rating = ").Append(piRating)
         End If
 
         If piPriority <> -1 Then
@@ -776,7 +784,7 @@ Public Class VMsgActionItem
             strSql.Append(" AND MT.ResponderActive IN (").Append(clsFunctions.GetQuoteForIn(psResponderActive)).Append(") ")
         End If
 
-        If pdtToDate <> #1/1/1900# Then
+        If pdtFromDate <> #1/1/1900# Or pdtToDate <> #1/1/1900# Then
             strSql.Append(GetDateRangeFilteration(pdtFromDate, pdtToDate, "Msg.MsgCreateDt", " AND ", " BETWEEN "))
         End If
 
@@ -792,11 +800,11 @@ Public Class VMsgActionItem
             strSql.Append(" AND MF.ResponderState IN (").Append(psResponderState).Append(") ")
         End If
 
-        If pdtInwardDateTo <> #1/1/1900# Then
+        If pdtInwardDateFrom <> #1/1/1900# Or pdtInwardDateTo <> #1/1/1900# Then
             strSql.Append(GetDateRangeFilteration(pdtInwardDateFrom, pdtInwardDateTo, "MF.InwardDate", " AND ", " BETWEEN "))
         End If
 
-        If pdtOutwardDateTo <> #1/1/1900# Then
+        If pdtOutwardDateFrom <> #1/1/1900# Or pdtOutwardDateTo <> #1/1/1900# Then
             strSql.Append(GetDateRangeFilteration(pdtOutwardDateFrom, pdtOutwardDateTo, "MF.OutwardDate", " AND ", " BETWEEN "))
         End If
 
@@ -805,11 +813,11 @@ Public Class VMsgActionItem
         End If
 
         '   action items related filteration
-        If pdtStartDateTo <> #1/1/1900# Then
+        If pdtStartDateFrom <> #1/1/1900# Or pdtStartDateTo <> #1/1/1900# Then
             strSql.Append(GetDateRangeFilteration(pdtStartDateFrom, pdtStartDateTo, "MsgActionItem.StartDate", " AND ", " BETWEEN "))
         End If
 
-        If pdtDueDateTo <> #1/1/1900# Then
+        If pdtDueDateFrom <> #1/1/1900# Or pdtDueDateTo <> #1/1/1900# Then
             strSql.Append(GetDateRangeFilteration(pdtDueDateFrom, pdtDueDateTo, "PS.Duedate", " AND ", " BETWEEN "))
         End If
 
@@ -833,7 +841,7 @@ Public Class VMsgActionItem
                     strSQL = strSQL & " " & psOperator & psDatabaseFieldName & " " & psRangeOperator & " TO_DATE(" & _
                                   clsFunctions.GetQuote(IIf(pdtStartDate = Nothing, " 1-1-1900", pdtStartDate.ToString("MM-dd-yyyy 00:00:00"))) & _
                                      ",'mm-dd-yyyy HH24:MI:SS')" & " AND TO_DATE(" & _
-                                  IIf(pdtEndDate = Nothing, " Date(GetDate()) ", clsFunctions.GetQuote(pdtEndDate.ToString("MM-dd-yyyy 23:59:59"), False)) & _
+                                  IIf(pdtEndDate = Nothing, " Date(GetDate()) ", clsFunctions.GetQuote(CDate(IIf(pdtEndDate = #1/1/1900#, Date.MaxValue, pdtEndDate)).ToString("MM-dd-yyyy 23:59:59"), False)) & _
                                      ",'mm-dd-yyyy HH24:MI:SS')" & vbNewLine
 
                 End If
@@ -843,7 +851,7 @@ Public Class VMsgActionItem
                     strSQL = strSQL & " " & psOperator & psDatabaseFieldName & " " & psRangeOperator & " " & _
                                   clsFunctions.GetQuote(IIf(pdtStartDate = Nothing, " 1-1-1900", pdtStartDate.ToString("MM-dd-yyyy 00:00:00.000"))) _
                                     & " AND " & IIf(pdtEndDate = Nothing, " Date(GetDate()) ", _
-                                     clsFunctions.GetQuote(pdtEndDate.ToString("MM-dd-yyyy 23:59:59.000"), False)) & vbNewLine
+                                     clsFunctions.GetQuote(CDate(IIf(pdtEndDate = #1/1/1900#, Date.MaxValue, pdtEndDate)).ToString("MM-dd-yyyy 23:59:59.000"), False)) & vbNewLine
 
                 End If
         End Select

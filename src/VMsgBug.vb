@@ -241,6 +241,7 @@ Public Class VMsgBug
         'Responder Active
         If psResponderActive <> "" Then lsbSQL.Append(" AND MT.ResponderActive IN (").Append(GetQuoteForIn(psResponderActive)).Append(") ")
 
+        If piRating <> -1 Then lsbSQL.Append(" AND Msg.Rating = ").Append(piRating)
         If piPriority <> -1 Then lsbSQL.Append(" AND Msg.MsgPriority = ").Append(piPriority)
         If psCategoryID <> "" Then lsbSQL.Append(" AND Msg.CategoryId IN (").Append(GetInList(psCategoryID)).Append(") ")
 
@@ -258,6 +259,10 @@ Public Class VMsgBug
         If pdtOutwardDateFrom <> #1/1/1900# Then lsbSQL.Append(" AND MF.OutwardDate >= ").Append(GetQuote(pdtOutwardDateFrom, False))
         If pdtOutwardDateTo <> #1/1/1900# Then lsbSQL.Append(" AND MF.OutwardDate <= ").Append(GetQuote(pdtOutwardDateTo, False))
 
+        If psSortBy <> "" Then
+            lsbSQL.Append(" Order By ").Append(psSortBy)
+            If pbSortAscending = False Then lsbSQL.Append(" DESC ")
+        End If
         Return GetData(lsbSQL.ToString(), "", Nothing, "DataSource").Tables(0)
 
     End Function

@@ -405,6 +405,9 @@ ErrHand:
         If psResponderActive <> "" Then
             lsSql &= " AND MT.ResponderActive IN (" & clsFunctions.GetQuoteForIn(psResponderActive) & ") "
         End If
+        If piRating <> -1 Then
+            lsSql = lsSql & " AND Msg.Rating = " & piRating
+        End If
         If piPriority <> -1 Then
             lsSql = lsSql & " AND Msg.MsgPriority = " & piPriority
         End If
@@ -426,6 +429,11 @@ ErrHand:
 
         If psDeptIDs <> "" Then
             lsSql = lsSql & " AND CM.DeptID IN (" & GetIdList(psDeptIDs) & ") "
+        End If
+
+        If psSortBy <> "" Then
+            lsSql = lsSql & " Order By " & psSortBy
+            If pbSortAscending = False Then lsSql = lsSql & " DESC "
         End If
 
         Return clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource").Tables(0)
@@ -569,15 +577,15 @@ ErrHand:
         ' plain string literal form.
         Select Case UCase(clsDataAccessFunctions.GetDataSourceType())
             Case "ORACLE"
-                ' If only one bound is given, the other stays #1/1/1900# and is formatted as a
-                ' real date, so the range is open-ended only on the low side.
+                ' A bound left at #1/1/1900# leaves that end open: the start stays 1-1-1900 and
+                ' the end becomes 12-31-9999.
                 If pdtStartDate <> #1/1/1900# Or pdtEndDate <> #1/1/1900# Then
                     ' Where DueDate BETWEEN TO_DATE(' 1-1-1900','mm-dd-yyyy HH24:ss') AND TO_DATE('12-30-2004',' mm-dd-yyyy HH24:ss') 
 
                     lsSql = lsSql & " " & psOperator & psDatabaseFieldName & " " & psRangeOperator _
                             & " TO_DATE(" & clsFunctions.GetQuote(IIf(pdtStartDate = Nothing, " 1-1-1900", pdtStartDate.ToString("MM-dd-yyyy 00:00:00"))) _
                             & ",'mm-dd-yyyy HH24:MI:SS') AND TO_DATE(" _
-                            & IIf(pdtEndDate = Nothing, " Date(GetDate()) ", clsFunctions.GetQuote(pdtEndDate.ToString("MM-dd-yyyy 23:59:59"), False)) _
+                            & IIf(pdtEndDate = Nothing, " Date(GetDate()) ", clsFunctions.GetQuote(CDate(IIf(pdtEndDate = #1/1/1900#, Date.MaxValue, pdtEndDate)).ToString("MM-dd-yyyy 23:59:59"), False)) _
                             & ",'mm-dd-yyyy HH24:MI:SS')" & vbCrLf
                 End If
             Case Else
@@ -588,7 +596,7 @@ ErrHand:
                     lsSql = lsSql & " " & psOperator & psDatabaseFieldName & " " & psRangeOperator & " " _
                             & clsFunctions.GetQuote(IIf(pdtStartDate = Nothing, " 1-1-1900", pdtStartDate.ToString("MM-dd-yyyy 00:00:00.000"))) _
                             & " AND " _
-                            & IIf(pdtEndDate = Nothing, " Date(GetDate()) ", clsFunctions.GetQuote(pdtEndDate.ToString("MM-dd-yyyy 23:59:59.000"), False)) _
+                            & IIf(pdtEndDate = Nothing, " Date(GetDate()) ", clsFunctions.GetQuote(CDate(IIf(pdtEndDate = #1/1/1900#, Date.MaxValue, pdtEndDate)).ToString("MM-dd-yyyy 23:59:59.000"), False)) _
                             & vbCrLf
                 End If
 

@@ -314,6 +314,7 @@ Public Class VMsgQueryLAQ
         If psState <> "" Then sSql.Append(" AND Msg.State IN (").Append(InListValues(psState)).Append(") ")
         If psOriginatorActive <> "" Then sSql.Append(" AND Msg.OriginatorActive IN (").Append(InListValues(psOriginatorActive)).Append(") ")
         If psResponderActive <> "" Then sSql.Append(" AND MT.ResponderActive IN (").Append(RALNETEC.DataAccess.clsFunctions.GetQuoteForIn(psResponderActive)).Append(") ")
+        If piRating <> -1 Then sSql.Append(" AND Msg.Rating = ").Append(piRating)
         If piPriority <> -1 Then sSql.Append(" AND Msg.MsgPriority = ").Append(piPriority)
         If psCategoryID <> "" Then sSql.Append(" AND Msg.CategoryId IN (").Append(InListValues(psCategoryID)).Append(") ")
         ' Both date bounds are inclusive, and a bound given alone leaves the other end open.
@@ -334,6 +335,10 @@ Public Class VMsgQueryLAQ
         If pdtOutwardDateFrom <> #1/1/1900# Then sSql.Append(" AND MF.OutwardDate >= ").Append(clsFunctions.GetQuote(pdtOutwardDateFrom, False))
         If pdtOutwardDateTo <> #1/1/1900# Then sSql.Append(" AND MF.OutwardDate <= ").Append(clsFunctions.GetQuote(pdtOutwardDateTo, False))
 
+        If psSortBy <> "" Then
+            sSql.Append(" Order By ").Append(psSortBy)
+            If pbSortAscending = False Then sSql.Append(" DESC ")
+        End If
 
         ' Only the first table of the result is returned, with the columns selected above; callers
         ' read them by name.

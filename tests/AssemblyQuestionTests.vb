@@ -38,6 +38,11 @@ Public Class AssemblyQuestionTests
         Assert.Equal({loFirst.LeafID}, MsgIds(loList.GetMessageLAQ(psHouseNo:="1", psSessionType:="1")))
         Assert.Equal({loFirst.LeafID}, MsgIds(loList.GetMessageLAQ(psLAQYear:="2022,2023")))
         Assert.Equal({loSecond.LeafID}, MsgIds(loList.GetMessageLAQ(piIsReply:=1)))
+        Sql("UPDATE Message SET Rating = 4 WHERE MsgId = @p0", loFirst.LeafID)
+        Assert.Equal({loFirst.LeafID}, MsgIds(loList.GetMessageLAQ(piRating:=4)))
+        Dim lfSorted = Function(pbAscending As Boolean) loList.GetMessageLAQ(psSortBy:="Msg.MsgId", pbSortAscending:=pbAscending).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("MsgId")))
+        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, lfSorted(True))
+        Assert.Equal({loSecond.LeafID, loFirst.LeafID}, lfSorted(False))
 
         loFirst.Delete()
         Assert.Null(loFirst.VErr)

@@ -37,6 +37,8 @@ Public Class BugTests
         Assert.Equal({loFirst.LeafID, loSecond.LeafID}, MsgIds(VMsgBug.GetMessageBug()))
         Assert.Equal({loSecond.LeafID}, MsgIds(VMsgBug.GetMessageBug(psState:="3, '9'")))
         Assert.Equal({loFirst.LeafID}, MsgIds(VMsgBug.GetMessageBug(psCategoryID:="8,10", psState:="1")))
+        Sql("UPDATE Message SET Rating = 4 WHERE MsgId = @p0", loSecond.LeafID)
+        Assert.Equal({loSecond.LeafID}, MsgIds(VMsgBug.GetMessageBug(piRating:=4)))
 
         loFirst.Delete()
         Assert.Null(loFirst.VErr)

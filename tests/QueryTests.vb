@@ -70,6 +70,11 @@ Public Class QueryTests
         Assert.Equal({loFirst.LeafID}, MsgIds(loQueries.GetMessageQueries(psState:="2, 5")))
         Assert.Equal({loSecond.LeafID}, MsgIds(loQueries.GetMessageQueries(plTargetId:=70, psResponderActive:="1")))
         Assert.Equal({loFirst.LeafID}, MsgIds(loQueries.GetMessageQueries(psMsgCategoryType:="UI", psCategoryID:="8")))
+        Sql("UPDATE Message SET Rating = 4 WHERE MsgId = @p0", loSecond.LeafID)
+        Assert.Equal({loSecond.LeafID}, MsgIds(loQueries.GetMessageQueries(piRating:=4)))
+        Dim lfSorted = Function(pbAscending As Boolean) loQueries.GetMessageQueries(psSortBy:="Msg.MsgId", pbSortAscending:=pbAscending).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("MsgId")))
+        Assert.Equal({loFirst.LeafID, loSecond.LeafID}, lfSorted(True))
+        Assert.Equal({loSecond.LeafID, loFirst.LeafID}, lfSorted(False))
 
         Dim loInbox As New VMsgQuery With {.Subject = "Inbox", .CreationDate = #7/3/2024 16:00#}
         loInbox.Attachments.Add(NewAttachment("reply.pdf", 1))
@@ -84,5 +89,6 @@ Public Class QueryTests
         Assert.Equal({"annex.pdf", "reply.pdf"}, loDay.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("AttachedFileName"))).OrderBy(Function(s) s))
         Assert.Equal({loInbox.LeafID, loOlder.LeafID}, MsgIds(loQueries.GetInboxMessage(piMsgTypId:=0, pdtMsgCreateDtFrom:=#7/1/2024#, pdtMsgCreateDtTo:=#7/3/2024#)))
         Assert.Equal({loOlder.LeafID}, MsgIds(loQueries.GetInboxMessageByID(loOlder.LeafID)))
+        Assert.Equal({loInbox.LeafID}, MsgIds(loQueries.GetInboxMessage(piMsgTypId:=0, pdtMsgCreateDtFrom:=#7/2/2024#)))
     End Sub
 End Class
