@@ -305,7 +305,7 @@ Public Class VMsgDocument
             If isLocationCheck Then If psLocationName.Trim <> "" Then lsSql.Append(" AND UPPER(RL.LOCATIONNAME) Like '" & EscapeSqlText(psLocationName.Trim.ToUpper) & "%'")
             If psBCPNO <> "" Then lsSql.Append(" AND ( PROP.BCPNO Like '%" & EscapeSqlText(psBCPNO.Trim) & "%' OR  PROP.TEMPNO Like '%" & EscapeSqlText(psBCPNO.Trim) & "%') ")
             If Trim(msWardId) <> "" Then lsSql.Append(" AND PROP.AreaCode IN (").Append(msWardId).Append(") ")
-            If Trim(msCaseTrack) <> "" Then lsSql.Append(" AND PROP.CaseTrack IN ('").Append(msCaseTrack).Append("') ")
+            If Trim(msCaseTrack) <> "" Then lsSql.Append(" AND PROP.CaseTrack IN (@CaseTrack) ")
         ElseIf mdSearchwithFirstWord = True Then
             If piMsgTypId <> -1 Then lsSql.Append(" AND Msg.MsgTypId = ").Append(piMsgTypId)
             If piMsgSubTypId <> -1 Then lsSql.Append(" AND Msg.MsgSubTypId = ").Append(piMsgSubTypId)
@@ -323,7 +323,7 @@ Public Class VMsgDocument
             If isLocationCheck Then If psLocationName.Trim <> "" Then lsSql.Append(" AND UPPER(RL.LOCATIONNAME) Like '" & EscapeSqlText(psLocationName.Trim.ToUpper) & "%'")
             If psBCPNO <> "" Then lsSql.Append(" AND ( PROP.BCPNO Like '" & EscapeSqlText(psBCPNO.Trim) & "%' OR  PROP.TEMPNO Like '" & EscapeSqlText(psBCPNO.Trim) & "%') ")
             If Trim(msWardId) <> "" Then lsSql.Append(" AND PROP.AreaCode IN (").Append(msWardId).Append(") ")
-            If Trim(msCaseTrack) <> "" Then lsSql.Append(" AND PROP.CaseTrack IN ('").Append(msCaseTrack).Append("') ")
+            If Trim(msCaseTrack) <> "" Then lsSql.Append(" AND PROP.CaseTrack IN (@CaseTrack) ")
         End If
 
         If psSortBy <> "" Then
@@ -331,7 +331,7 @@ Public Class VMsgDocument
             If pbSortAscending = False Then lsSql.Append(" DESC ")
         End If
 
-        Return clsDataAccessFunctions.GetData(lsSql.ToString, "", Nothing, "DataSource").Tables(0)
+        Return clsDataAccessFunctions.GetData(lsSql.ToString, "", New Dictionary(Of String, Object) From {{"CaseTrack", msCaseTrack}}, "DataSource").Tables(0)
 
     End Function
     Public Shared Function GetMessageDocumentByArchitect(Optional ByVal piMsgTypId As Integer = -1, _
@@ -366,8 +366,11 @@ Public Class VMsgDocument
         If plSrcId <> -1 Then lsSql.Append(" AND Msg.MsgSrcId = ").Append(plSrcId)
         If psState <> "" Then lsSql.Append(" AND Msg.State IN (").Append(psState).Append(") ")
         If psBCPNOLike.Trim <> "" Then
-
-            lsSql.Append(" AND ( PROP.BCPNO Like '" & EscapeSqlText(psBCPNOLike.Trim) & "%' OR  PROP.TEMPNO Like '" & EscapeSqlText(psTEMPNoLike.Trim) & "%' ) ")
+            If psTEMPNoLike.Trim <> "" Then
+                lsSql.Append(" AND ( PROP.BCPNO Like '" & EscapeSqlText(psBCPNOLike.Trim) & "%' OR  PROP.TEMPNO Like '" & EscapeSqlText(psTEMPNoLike.Trim) & "%' ) ")
+            Else
+                lsSql.Append(" AND ( PROP.BCPNO Like '" & EscapeSqlText(psBCPNOLike.Trim) & "%' ) ")
+            End If
         End If
         If psCaseTrack <> "" Then
             lsSql.Append(" AND PROP.CaseTrack Like '" & EscapeSqlText(psCaseTrack) & "'")
@@ -489,18 +492,18 @@ Public Class VMsgDocument
         If piPriority <> -1 Then lsSql.Append(" AND Msg.MsgPriority = ").Append(piPriority)
 
         If psCategoryID <> "" Then lsSql.Append(" AND Msg.CategoryId IN (").Append(psCategoryID).Append(") ")
-        If pdtFromDate <> #1/1/1900# And pdtToDate <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtFromDate, pdtToDate, "Msg.MsgCreateDt", " AND ", " BETWEEN "))
-        If pdtLastModifiedFromDate <> #1/1/1900# And pdtLastModifiedToDate <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtLastModifiedFromDate, pdtLastModifiedToDate, "Msg.LastModified", " AND ", " BETWEEN "))
-        If pdtStartFromDate <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtStartFromDate, pdtStartToDate, "Msg.StartDate", " AND ", " BETWEEN "))
-        If pdtProposalInwardFromDate <> #1/1/1900# And pdtProposalInwardToDate <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtProposalInwardFromDate, pdtProposalInwardToDate, "PROP.InwardDate", " AND ", " BETWEEN "))
+        If pdtFromDate <> #1/1/1900# Or pdtToDate <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtFromDate, pdtToDate, "Msg.MsgCreateDt", " AND ", " BETWEEN "))
+        If pdtLastModifiedFromDate <> #1/1/1900# Or pdtLastModifiedToDate <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtLastModifiedFromDate, pdtLastModifiedToDate, "Msg.LastModified", " AND ", " BETWEEN "))
+        If pdtStartFromDate <> #1/1/1900# Or pdtStartToDate <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtStartFromDate, pdtStartToDate, "Msg.StartDate", " AND ", " BETWEEN "))
+        If pdtProposalInwardFromDate <> #1/1/1900# Or pdtProposalInwardToDate <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtProposalInwardFromDate, pdtProposalInwardToDate, "PROP.InwardDate", " AND ", " BETWEEN "))
 
 
         If psDeptIDs <> "" Then lsSql.Append(" AND CM.DeptID IN (").Append(psDeptIDs).Append(") ")
 
         If psOriginatorState <> "" Then lsSql.Append(" AND MF.OriginatorState IN (").Append(psOriginatorState).Append(") ")
         If psResponderState <> "" Then lsSql.Append(" AND MF.ResponderState IN (").Append(psResponderState).Append(") ")
-        If pdtInwardDateFrom <> #1/1/1900# And pdtInwardDateTo <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtInwardDateFrom, pdtInwardDateTo, "MF.InwardDate", " AND ", " BETWEEN "))
-        If pdtOutwardDateFrom <> #1/1/1900# And pdtOutwardDateTo <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtOutwardDateFrom, pdtOutwardDateTo, "MF.OutwardDate", " AND ", " BETWEEN "))
+        If pdtInwardDateFrom <> #1/1/1900# Or pdtInwardDateTo <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtInwardDateFrom, pdtInwardDateTo, "MF.InwardDate", " AND ", " BETWEEN "))
+        If pdtOutwardDateFrom <> #1/1/1900# Or pdtOutwardDateTo <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtOutwardDateFrom, pdtOutwardDateTo, "MF.OutwardDate", " AND ", " BETWEEN "))
         If piMsgFlowSrcClsId <> -1 Then lsSql.Append(" AND MF.MsgFlowSrcClsId = ").Append(piMsgFlowSrcClsId)
         If piMsgFlowSrcId <> -1 Then lsSql.Append(" AND MF.MsgFlowSrcId = ").Append(piMsgFlowSrcId)
         If psBCPNOLike.Trim <> "" Or psTEMPNoLike <> "" Or psAutoDCRRunKey <> "" Then
@@ -572,7 +575,7 @@ Public Class VMsgDocument
 
         If penMessageMode <> enMessageMode.None Then lsSql.Append(" AND Msg.MessageMode = ").Append(CInt(penMessageMode))
         If psApprovedBy.Trim <> "" Then lsSql.Append(" AND PROP.ApprovedById IN (" & psApprovedBy & ")")
-        If pdtStatusDateFrom <> #1/1/1900# And pdtStatusDateTo <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtStatusDateFrom, pdtStatusDateTo, "Msg.StatusDate", " AND ", " BETWEEN "))
+        If pdtStatusDateFrom <> #1/1/1900# Or pdtStatusDateTo <> #1/1/1900# Then lsSql.Append(GetDateRangeFilteration(pdtStatusDateFrom, pdtStatusDateTo, "Msg.StatusDate", " AND ", " BETWEEN "))
 
         If psSortBy <> "" Then
             lsSql.Append(" Order By ").Append(psSortBy)
@@ -667,7 +670,7 @@ Public Class VMsgDocument
 
     Public Shared Function GetSrcFlowID(ByVal piMsgID As Long, ByVal piTargetID As Integer, ByVal piOriginatorState As Integer)
         Dim lsSql As String
-        lsSql = "SELECT MF.FlowID FROM Message_Flow MF Inner Join Message_Flow_Target MFT On MF.MsgID=MFT.MsgID " & _
+        lsSql = "SELECT MF.FlowID FROM Message_Flow MF Inner Join Message_Flow_Target MFT On MF.FlowID=MFT.FlowID " & _
                 "WHERE MF.MsgID = " & piMsgID
         lsSql = lsSql & " And MFT.TargetID=" & piTargetID & " And OriginatorState=" & piOriginatorState
 
@@ -688,7 +691,7 @@ Public Class VMsgDocument
 
     Public Shared Function GetCurrentTargetPostID(ByVal piMsgID As Long, ByVal piDesignID As Integer, ByVal piResponderActive As Integer) As DataSet
         Dim lsSql As String
-        lsSql = "SELECT MF.FlowID, MFT.TargetID, MFT.TargetPostID  FROM Message_Flow MF Inner Join Message_Flow_Target MFT On MF.MsgID=MFT.MsgID " & _
+        lsSql = "SELECT MF.FlowID, MFT.TargetID, MFT.TargetPostID  FROM Message_Flow MF Inner Join Message_Flow_Target MFT On MF.FlowID=MFT.FlowID " & _
                 "WHERE MF.MsgID = " & piMsgID
         lsSql = lsSql & " And MF.TargetDesignationID=" & piDesignID & " And MFT.ResponderActive=" & piResponderActive
         Return clsDataAccessFunctions.GetData(lsSql.ToString, "", Nothing, "DataSource")
@@ -726,7 +729,7 @@ Public Class VMsgDocument
         If psDeveloper.Trim <> "" Then lsSql.Append(" AND UPPER(PROP.ApplicantName) Like '%" & EscapeSqlText(psDeveloper.Trim.ToUpper) & "%' ")
         If psVillageName.Trim <> "" Then lsSql.Append(" AND UPPER(RL.LOCATIONNAME) Like '" & EscapeSqlText(psVillageName.Trim.ToUpper) & "%' ")
         If Trim(piVillegeId) <> "" Then lsSql.Append(" AND PROP.AreaCode IN (" & piVillegeId & ")")
-        If Trim(msCaseTrack) = "" Then lsSql.Append(" AND PROP.CaseTrack <> 'OC' ") Else lsSql.Append(" AND PROP.CaseTrack IN ('").Append(msCaseTrack).Append("') ")
+        If Trim(msCaseTrack) = "" Then lsSql.Append(" AND PROP.CaseTrack <> 'OC' ") Else lsSql.Append(" AND PROP.CaseTrack IN (@CaseTrack) ")
         If piPlotAreaFrom > 0 Then lsSql.Append(" And PROP.PlotArea >=").Append(piPlotAreaFrom)
         If piPlotAreaTo > 0 Then lsSql.Append(" And PROP.PlotArea <=").Append(piPlotAreaTo)
         lsSql.Append(" UNION ALL ")
@@ -744,7 +747,7 @@ Public Class VMsgDocument
         If Trim(piVillegeId) <> "" Then lsSql.Append(" AND VillegeId IN (" & piVillegeId & ") ")
         If piPlotAreaFrom > 0 Then lsSql.Append(" And PlotArea >=").Append(piPlotAreaFrom)
         If piPlotAreaTo > 0 Then lsSql.Append(" And PlotArea <=").Append(piPlotAreaTo)
-        lds = clsDataAccessFunctions.GetData(Convert.ToString(lsSql), "", Nothing, "DataSource")
+        lds = clsDataAccessFunctions.GetData(Convert.ToString(lsSql), "", New Dictionary(Of String, Object) From {{"CaseTrack", msCaseTrack}}, "DataSource")
         Return lds
     End Function
     Public Shared Function GetOldSearchResult(Optional ByVal piMsgTypId As Integer = -1, _
@@ -790,7 +793,7 @@ Public Class VMsgDocument
                            " TO_DATE(" & _
                            clsFunctions.GetQuote(IIf(pdtStartDate = CDate(Nothing), " 1-1-1900", pdtStartDate.ToString("MM-dd-yyyy 00:00:00"))) & _
                             ",'mm-dd-yyyy HH24:MI:SS') AND TO_DATE(" & _
-                           IIf(pdtEndDate = CDate(Nothing), " Date(GetDate()) ", clsFunctions.GetQuote(pdtEndDate.ToString("MM-dd-yyyy 23:59:59"), False)) & _
+                           IIf(pdtEndDate = CDate(Nothing), " Date(GetDate()) ", clsFunctions.GetQuote(CDate(IIf(pdtEndDate = #1/1/1900#, Date.MaxValue, pdtEndDate)).ToString("MM-dd-yyyy 23:59:59"), False)) & _
                            ",'mm-dd-yyyy HH24:MI:SS')" & vbCrLf
                 End If
             Case Else 'Default is Sql server
@@ -801,7 +804,7 @@ Public Class VMsgDocument
                            " " & _
                            clsFunctions.GetQuote(IIf(pdtStartDate = CDate(Nothing), " 1-1-1900", pdtStartDate.ToString("MM-dd-yyyy 00:00:00.000"))) & _
                             " AND " & _
-                           IIf(pdtEndDate = CDate(Nothing), " Date(GetDate()) ", clsFunctions.GetQuote(pdtEndDate.ToString("MM-dd-yyyy 23:59:59.000"), False)) & _
+                           IIf(pdtEndDate = CDate(Nothing), " Date(GetDate()) ", clsFunctions.GetQuote(CDate(IIf(pdtEndDate = #1/1/1900#, Date.MaxValue, pdtEndDate)).ToString("MM-dd-yyyy 23:59:59.000"), False)) & _
                            vbCrLf
 
                 End If
@@ -921,7 +924,7 @@ Public Class VMsgDocument
         Catch ex As Exception
             ErrorLog(Today(), "RALNETEC.BPAMS", "CSMsgFLow", "GetThreadIdByMsgId", ex.Message)
         Finally
-            lhDataset.Dispose()
+            If lhDataset IsNot Nothing Then lhDataset.Dispose()
             lhDataset = Nothing
             lsSql = Nothing
         End Try
@@ -948,7 +951,7 @@ Public Class VMsgDocument
         Catch ex As Exception
             ErrorLog(Today(), "RALNETEC.BPAMS", "CSMsgFLow", "GetMsgIdByThreadId", ex.Message)
         Finally
-            lhDataset.Dispose()
+            If lhDataset IsNot Nothing Then lhDataset.Dispose()
             lhDataset = Nothing
             lsSql = Nothing
         End Try
@@ -973,7 +976,7 @@ Public Class VMsgDocument
             ErrorLog(Today(), "RALNETEC.BPAMS", "CSMsgFLow", "GetMessagesByThreadId", ex.Message)
             Throw ex
         Finally
-            lhDataset.Dispose()
+            If lhDataset IsNot Nothing Then lhDataset.Dispose()
             lhDataset = Nothing
             lsSql = Nothing
         End Try

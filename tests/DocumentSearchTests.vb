@@ -49,6 +49,8 @@ Public Class DocumentSearchTests
         Assert.Equal({miFirst}, Ids(VMsgDocument.GetMessageDocument(psCaseTrack:="FT")))
         Assert.Equal({miFirst}, Ids(VMsgDocument.GetMessageDocument(penMessageMode:=Message.enMessageMode.Final)))
         Assert.Equal({miFirst, miSecond}, Ids(VMsgDocument.GetMessageDocument(psTEMPNoLike:="T-1", psSortBy:="Msg.MsgId", pbSortAscending:=True)))
+        Sql("UPDATE Message SET StartDate = MsgCreateDt WHERE MsgId IN (@p0, @p1)", miFirst, miSecond)
+        Assert.Equal({miSecond}, Ids(VMsgDocument.GetMessageDocument(pdtStartFromDate:=#5/1/2024#)))
         Assert.Equal("T-11", CStr(VMsgDocument.GetMessageDocument(plSrcId:=501).Rows(0)("FileNo")))
     End Sub
 
@@ -57,6 +59,7 @@ Public Class DocumentSearchTests
         Assert.Equal({miSecond, miFirst}, Ids(VMsgDocument.GetMessageDocumentByArchitect()))
         Assert.Equal({miFirst}, Ids(VMsgDocument.GetMessageDocumentByArchitect(plSrcId:=501, psState:="1")))
         Assert.Equal({miSecond}, Ids(VMsgDocument.GetMessageDocumentByArchitect(psBCPNOLike:="BCP", psTEMPNoLike:="X")))
+        Assert.Equal({miSecond}, Ids(VMsgDocument.GetMessageDocumentByArchitect(psBCPNOLike:="BCP")))
         Assert.Equal({miSecond}, Ids(VMsgDocument.GetMessageDocumentByArchitect(psCaseTrack:="BP")))
 
         Dim loApproved As DataTable = VMsgDocument.GetProposalListforMobApp(IsApprovedOnly:=True).Tables(0)
@@ -93,6 +96,8 @@ Public Class DocumentSearchTests
         Assert.Equal({12}, Ids(VMsgDocument.GetSearchResult(psCtsSurveyNo:="cts-1", piPlotAreaFrom:=400, piPlotAreaTo:=600).Tables(0), "ProposalID"))
         Assert.Equal({liOld}, Ids(VMsgDocument.GetSearchResult(psDeveloper:="BUILDERS").Tables(0), "ProposalID"))
         Assert.Empty(VMsgDocument.GetSearchResult(msCaseTrack:="OC", psArchitectName:="kulkarni").Tables(0).Rows)
+        Sql("UPDATE BPPMC_TemplateProposals SET CaseTrack = 'B''P' WHERE ProposalID = 12")
+        Assert.Equal({12, liOld}, Ids(VMsgDocument.GetSearchResult(msCaseTrack:="B'P", psDeveloper:="asha").Tables(0), "ProposalID"))
 
         Assert.Equal({liOld}, Ids(VMsgDocument.GetOldSearchResult(psCtsSurveyNo:="cts").Tables(0), "ProposalID"))
         Assert.Equal(2, VMsgDocument.GetOldSearchResult(piVillegeId:="30, 40").Tables(0).Rows.Count)

@@ -91,12 +91,14 @@ Public Class DocumentTests
         Assert.Equal(0, CInt(VMsgDocument.GetMaxTragetFlowID(loSecond.LeafID)))
         Assert.Equal(41, CInt(VMsgDocument.GetMaxBillNo()))
         Assert.Equal(liFlows(0), CInt(VMsgDocument.GetPrevFlow(liFlows(1)).Tables(0).Rows(0)("PrevFlowId")))
-        Assert.Equal(liFlows(1), CInt(VMsgDocument.GetSrcFlowID(liFirst, 70, 2)))
+        Assert.Equal(liFlows(1), CInt(VMsgDocument.GetSrcFlowID(liFirst, 71, 2)))
+        Assert.Equal(0, CInt(VMsgDocument.GetSrcFlowID(liFirst, 70, 2)))
         Assert.Equal(0, CInt(VMsgDocument.GetSrcFlowID(liFirst, 70, 3)))
         VMsgDocument.UpdateOriginator(liFlows(1), 3)
         Assert.Equal(liFlows(1), CInt(VMsgDocument.GetSrcFlowID(liFirst, 71, 3)))
         Dim loPosts As DataTable = VMsgDocument.GetCurrentTargetPostID(liFirst, 9, 2).Tables(0)
         Assert.Equal({701}, loPosts.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("TargetPostID"))))
+        Assert.Empty(VMsgDocument.GetCurrentTargetPostID(liFirst, 9, 1).Tables(0).Rows)
 
         Dim loDoc As New VMsgDocument
         Dim liThread As Integer = loFirst.Thread.LeafID
