@@ -193,16 +193,10 @@ Public Class VMsgActionItem
             CreateWithNoTransaction()
             clsMsgCommon.CommitTransaction(ModVariables.mbIsTransactionOn)
         Catch ex As Exception
-            Dim lError As Long
-            Dim ErrMsg, sError As String
-
             ErrorLog(Today, "Message", "VMsgActionItem", "Create ActionItem", ex.Message)
             clsMsgCommon.RollBackTransaction(ModVariables.mbIsTransactionOn)
             VErr = New VError
-            sError = ex.Message
-            lError = 1
-            ErrMsg = GetErrorMessage(lError)
-            VErr.SetErrorMsg(lError, ErrMsg)
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
         Finally
         End Try
     End Sub
@@ -245,16 +239,10 @@ Public Class VMsgActionItem
             UpdateWithNoTransaction()
             clsMsgCommon.CommitTransaction(ModVariables.mbIsTransactionOn)
         Catch ex As Exception
-            Dim lError As Long
-            Dim ErrMsg, sError As String
-
             ErrorLog(Today, "CsMsgFlow", "VMsgActionItem", "Update", ex.Message)
             clsMsgCommon.RollBackTransaction(ModVariables.mbIsTransactionOn)
             VErr = New VError
-            sError = ex.Message
-            lError = 1
-            ErrMsg = GetErrorMessage(lError)
-            VErr.SetErrorMsg(lError, ErrMsg)
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
         Finally
         End Try
     End Sub
@@ -271,16 +259,10 @@ Public Class VMsgActionItem
             DeleteWithNoTransaction()
             clsMsgCommon.CommitTransaction(ModVariables.mbIsTransactionOn)
         Catch ex As Exception
-            Dim lError As Long
-            Dim ErrMsg, sError As String
-
             ErrorLog(Today, "CsMsgFlow", "VMsgActionItem", "Delete", ex.Message)
             clsMsgCommon.RollBackTransaction(ModVariables.mbIsTransactionOn)
             VErr = New VError
-            sError = ex.Message
-            lError = 1
-            ErrMsg = GetErrorMessage(lError)
-            VErr.SetErrorMsg(lError, ErrMsg)
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
         Finally
         End Try
     End Sub

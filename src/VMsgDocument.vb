@@ -132,10 +132,7 @@ Public Class VMsgDocument
             clsMsgCommon.RollBackTransaction(mbIsTransactionOn)
 
             VErr = New CoServer.VError
-            Dim lsErrMessage As String = ex.Message
-            Dim llErrorNo As Long = 1
-            Dim lsErrorMessage As String = GetErrorMessage(llErrorNo)
-            VErr.SetErrorMsg(llErrorNo, lsErrorMessage)
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
             Exit Sub
         Finally
 
@@ -185,10 +182,7 @@ Public Class VMsgDocument
             clsMsgCommon.RollBackTransaction(mbIsTransactionOn)
 
             VErr = New CoServer.VError
-            Dim lsErrMessage As String = ex.Message
-            Dim llErrorNo As Long = 1
-            Dim lsErrorMessage As String = GetErrorMessage(llErrorNo)
-            VErr.SetErrorMsg(llErrorNo, lsErrorMessage)
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
             Exit Sub
         Finally
 
@@ -211,10 +205,7 @@ Public Class VMsgDocument
             clsMsgCommon.RollBackTransaction(mbIsTransactionOn)
 
             VErr = New CoServer.VError
-            Dim lsErrMessage As String = ex.Message
-            Dim llErrorNo As Long = 1
-            Dim lsErrorMessage As String = GetErrorMessage(llErrorNo)
-            VErr.SetErrorMsg(llErrorNo, lsErrorMessage)
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
             Exit Sub
         Finally
 

@@ -41,10 +41,7 @@ Public Class VMsgMeeting
             ' On failure, callers read VErr instead of catching an exception. The error number is
             ' always 1.
             VErr = New VError()
-            Dim lsERROR_DESC As String = ex.Message
-            Dim lERRORNO As Long = 1
-            Dim psERR_DESC As String = GetErrorMessage(lERRORNO)
-            VErr.SetErrorMsg(lERRORNO, psERR_DESC)
+            VErr.SetErrorMsg(1, GetErrorMessage(1))
             Exit Sub
         Finally
 
