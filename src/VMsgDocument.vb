@@ -218,7 +218,7 @@ Public Class VMsgDocument
 
         lsSql = IniSql & " FROM Message$Document MsgDocument " & _
             "INNER JOIN Message Msg ON MsgDocument.DocId = Msg.MsgId "
-        lsSql = CStr(lsSql & IIf(piIdType = 0, " WHERE DocId = " & piLeafId, " WHERE MsgNumber=" & piLeafId))
+        lsSql = lsSql & IIf(piIdType = 0, " WHERE DocId = " & piLeafId, " WHERE MsgNumber=" & piLeafId)
         pyDTable = clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource").Tables(0)
 
         With pyDTable
@@ -590,7 +590,7 @@ Public Class VMsgDocument
         If piState > 0 Then lsSql = lsSql & " AND MSG.State = " & piState
         If piMsgSubTypeID > 0 Then lsSql = lsSql & " AND MSG.MSGSUBTYPID = " & piMsgSubTypeID
         If psPostID <> "" Then lsSql = lsSql & " AND MT.TARGETPOSTID IN (" & psPostID & " )"
-        Return clsDataAccessFunctions.GetData(lsSql.ToString, "", Nothing, "DataSource").Tables(0).Rows(0).Item("cnt")
+        Return clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource").Tables(0).Rows(0).Item("cnt")
     End Function
 
 
@@ -616,7 +616,7 @@ Public Class VMsgDocument
                 lsSql = lsSql & " ORDER BY AttachedOn ASC"
             End If
 
-            Return clsDataAccessFunctions.GetData(lsSql.ToString, "", Nothing, "DataSource")
+            Return clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource")
         Catch ex As Exception
             ErrorLog(Today(), "CSMsgFlow", "vMsgDocument", "GetApprovedDrawing", ex.Message)
         Finally
@@ -631,7 +631,7 @@ Public Class VMsgDocument
         If piActionType <> -1 Then lsSql = lsSql & " And ActionType=" & piActionType
         If piFlowGroup <> -1 Then lsSql = lsSql & " And FlowGroup=" & piFlowGroup
 
-        Return clsDataAccessFunctions.GetData(lsSql.ToString, "", Nothing, "DataSource").Tables(0).Rows(0).Item("FLOWID")
+        Return clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource").Tables(0).Rows(0).Item("FLOWID")
     End Function
     Public Shared Function GetMaxTragetFlowID(ByVal piMsgID As Long, Optional ByVal piActionType As Integer = -1, Optional ByVal piFlowGroup As Integer = -1)
         Dim lsSql As String
@@ -640,14 +640,14 @@ Public Class VMsgDocument
         If piActionType <> -1 Then lsSql = lsSql & " And ActionType=" & piActionType
         If piFlowGroup <> -1 Then lsSql = lsSql & " And FlowGroup=" & piFlowGroup
 
-        Return clsDataAccessFunctions.GetData(lsSql.ToString, "", Nothing, "DataSource").Tables(0).Rows(0).Item("FLOWID")
+        Return clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource").Tables(0).Rows(0).Item("FLOWID")
     End Function
 
     Public Shared Function GetMaxBillNo()
         Dim lsSql As String
         lsSql = "SELECT isnull(MAX(BillNo),0) as BillNo FROM Message "
 
-        Return clsDataAccessFunctions.GetData(lsSql.ToString, "", Nothing, "DataSource").Tables(0).Rows(0).Item("BillNo")
+        Return clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource").Tables(0).Rows(0).Item("BillNo")
     End Function
 
 
@@ -655,7 +655,7 @@ Public Class VMsgDocument
         Dim lsSql As String
         lsSql = "SELECT * FROM Message_Flow " & _
                 "WHERE FlowID = " & piFlowID
-        Return clsDataAccessFunctions.GetData(lsSql.ToString, "", Nothing, "DataSource")
+        Return clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource")
     End Function
 
 
@@ -665,7 +665,7 @@ Public Class VMsgDocument
                 "WHERE MF.MsgID = " & piMsgID
         lsSql = lsSql & " And MFT.TargetID=" & piTargetID & " And OriginatorState=" & piOriginatorState
 
-        Dim lhDataset As DataSet = clsDataAccessFunctions.GetData(lsSql.ToString, "", Nothing, "DataSource")
+        Dim lhDataset As DataSet = clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource")
         If lhDataset.Tables(0).Rows.Count > 0 Then
             Return lhDataset.Tables(0).Rows(0).Item("FLOWID")
         Else
@@ -685,7 +685,7 @@ Public Class VMsgDocument
         lsSql = "SELECT MF.FlowID, MFT.TargetID, MFT.TargetPostID  FROM Message_Flow MF Inner Join Message_Flow_Target MFT On MF.FlowID=MFT.FlowID " & _
                 "WHERE MF.MsgID = " & piMsgID
         lsSql = lsSql & " And MF.TargetDesignationID=" & piDesignID & " And MFT.ResponderActive=" & piResponderActive
-        Return clsDataAccessFunctions.GetData(lsSql.ToString, "", Nothing, "DataSource")
+        Return clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource")
     End Function
     Public Shared Function GetSearchResult(Optional ByVal piMsgTypId As Integer = -1, _
                              Optional ByVal piMsgSubTypId As Integer = -1, _
@@ -782,9 +782,9 @@ Public Class VMsgDocument
                            psDatabaseFieldName & " " & _
                            psRangeOperator & _
                            " TO_DATE(" & _
-                           clsFunctions.GetQuote(IIf(pdtStartDate = CDate(Nothing), " 1-1-1900", pdtStartDate.ToString("MM-dd-yyyy 00:00:00"))) & _
+                           clsFunctions.GetQuote(IIf(pdtStartDate = Nothing, " 1-1-1900", pdtStartDate.ToString("MM-dd-yyyy 00:00:00"))) & _
                             ",'mm-dd-yyyy HH24:MI:SS') AND TO_DATE(" & _
-                           IIf(pdtEndDate = CDate(Nothing), " Date(GetDate()) ", clsFunctions.GetQuote(CDate(IIf(pdtEndDate = #1/1/1900#, Date.MaxValue, pdtEndDate)).ToString("MM-dd-yyyy 23:59:59"), False)) & _
+                           IIf(pdtEndDate = Nothing, " Date(GetDate()) ", clsFunctions.GetQuote(CDate(IIf(pdtEndDate = #1/1/1900#, Date.MaxValue, pdtEndDate)).ToString("MM-dd-yyyy 23:59:59"), False)) & _
                            ",'mm-dd-yyyy HH24:MI:SS')" & vbCrLf
                 End If
             Case Else 'Default is Sql server
@@ -793,9 +793,9 @@ Public Class VMsgDocument
                            psDatabaseFieldName & " " & _
                            psRangeOperator & _
                            " " & _
-                           clsFunctions.GetQuote(IIf(pdtStartDate = CDate(Nothing), " 1-1-1900", pdtStartDate.ToString("MM-dd-yyyy 00:00:00.000"))) & _
+                           clsFunctions.GetQuote(IIf(pdtStartDate = Nothing, " 1-1-1900", pdtStartDate.ToString("MM-dd-yyyy 00:00:00.000"))) & _
                             " AND " & _
-                           IIf(pdtEndDate = CDate(Nothing), " Date(GetDate()) ", clsFunctions.GetQuote(CDate(IIf(pdtEndDate = #1/1/1900#, Date.MaxValue, pdtEndDate)).ToString("MM-dd-yyyy 23:59:59.000"), False)) & _
+                           IIf(pdtEndDate = Nothing, " Date(GetDate()) ", clsFunctions.GetQuote(CDate(IIf(pdtEndDate = #1/1/1900#, Date.MaxValue, pdtEndDate)).ToString("MM-dd-yyyy 23:59:59.000"), False)) & _
                            vbCrLf
 
                 End If
@@ -891,7 +891,7 @@ Public Class VMsgDocument
         End If
 
 
-        mdsSet = clsDataAccessFunctions.GetData(Convert.ToString(lsSql), "", Nothing, "DataSource")
+        mdsSet = clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource")
         Return mdsSet
     End Function
     Public Function GetThreadIdByMsgId(ByVal piMsgTypId As Integer, _

@@ -198,7 +198,7 @@ Public Structure Attachment
         If Trim(psExtensionType) <> "" Then
             ssql = ssql & " And Upper(Extension) = " & UCase(GetQuote(psExtensionType))
         End If
-        Dim dsAttachID As DataSet = GetData(ssql.ToString, , , "DataSource")
+        Dim dsAttachID As DataSet = GetData(ssql, , , "DataSource")
 
         Return dsAttachID.Tables(0).Rows(0).Item("AttachID")
     End Function
@@ -269,7 +269,7 @@ Public Structure Attachment
         ' of the message.
         Dim ssql As String = "SELECT Count(*) as TotalAttachment FROM Message_Flow_Attachments WHERE MsgID = " & piMsgID & " And FolderName<>' ' "
 
-        Dim dsAttachID As DataSet = GetData(ssql.ToString, , , "DataSource")
+        Dim dsAttachID As DataSet = GetData(ssql, , , "DataSource")
 
         Return dsAttachID.Tables(0).Rows(0).Item("TotalAttachment")
     End Function
@@ -277,7 +277,7 @@ Public Structure Attachment
     Public Shared Function GetAllAttachmentCount(ByVal piMsgID As Long)
         Dim ssql As String = "SELECT Count(*) as TotalAttachment FROM Message_Flow_Attachments WHERE MsgID = " & piMsgID
 
-        Dim dsAttachID As DataSet = GetData(ssql.ToString, , , "DataSource")
+        Dim dsAttachID As DataSet = GetData(ssql, , , "DataSource")
 
         Return dsAttachID.Tables(0).Rows(0).Item("TotalAttachment")
     End Function
@@ -309,7 +309,7 @@ Public Structure Attachment
         ' False.
         Dim ssql As String = "SELECT Count(*) as TotalAttachment FROM Message_Flow_Attachments WHERE IsUploadedByAutoDCR = " & UploadedByAutoDCR & " And MsgID=" & piMsgID
 
-        Dim dsAttachID As DataSet = GetData(ssql.ToString, , , "DataSource")
+        Dim dsAttachID As DataSet = GetData(ssql, , , "DataSource")
 
         Totalcount = dsAttachID.Tables(0).Rows(0).Item("TotalAttachment")
 
