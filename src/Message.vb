@@ -204,7 +204,7 @@ Public Class Message
 
     Protected Function CreateMessage() As Message
         Try
-            Dim bTxInitiated As Boolean = clsMsgCommon.BeginTransaction
+            clsMsgCommon.BeginTransaction()
 
             CreateMsgWithNoTransaction()
             Return Me
@@ -223,7 +223,7 @@ Public Class Message
 
     Public Overridable Sub Update()
         Try
-            Dim bTxInitiated As Boolean = clsMsgCommon.BeginTransaction
+            clsMsgCommon.BeginTransaction()
 
             UpdateMsgWithNoTransaction()
 
@@ -333,13 +333,11 @@ Public Class Message
     ' Calls DeleteMsgWithNoTransaction
     Public Overridable Sub Delete()
         Try
-            Dim bTxInitiated As Boolean = clsMsgCommon.BeginTransaction
+            clsMsgCommon.BeginTransaction()
 
             Dim lFlow As CSWorkFlow.VMsgFlow
-            Dim lMsgFlow As CSWorkFlow.VMsgFlow
             For Each lFlow In Me.MessageFlows
-                lMsgFlow = lFlow
-                lMsgFlow.DeleteFlow()
+                lFlow.DeleteFlow()
             Next
             DeleteMsgWithNoTransaction()
         Catch Ex As Exception
@@ -674,21 +672,17 @@ Public Class Message
 #Region "Other Private"
     Private Function CreateMessageFlow()
         Dim lFlow As CSWorkFlow.VMsgFlow
-        Dim lMsgFlow As CSWorkFlow.VMsgFlow
         For Each lFlow In Me.MessageFlows
-            lMsgFlow = lFlow
-            lMsgFlow.MsgId = Me.LeafID
-            lMsgFlow.Create()
+            lFlow.MsgId = Me.LeafID
+            lFlow.Create()
         Next
     End Function
     Private Function UpdateMessageFlow()
         Dim lFlow As CSWorkFlow.VMsgFlow
-        Dim lMsgFlow As CSWorkFlow.VMsgFlow
         For Each lFlow In Me.MessageFlows
-            lMsgFlow = lFlow
-            If lMsgFlow.FlowId = 0 Then
-                lMsgFlow.MsgId = Me.LeafID
-                lMsgFlow.Create()
+            If lFlow.FlowId = 0 Then
+                lFlow.MsgId = Me.LeafID
+                lFlow.Create()
             End If
         Next
     End Function
@@ -783,7 +777,6 @@ Public Class Message
                 Dim sSql As String
                 Dim rsDataAccess As New DataTable
                 sSql = "SELECT PrevMsgId FROM Message WHERE MsgId = " & Convert.ToString(LeafID)
-                Dim tblmsg As New DataTable
                 rsDataAccess = clsDataAccessFunctions.GetData(sSql, "", Nothing, "DataSource").Tables(0)
                 With rsDataAccess
                     If Not .Rows.Count = 0 Then

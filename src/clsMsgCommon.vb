@@ -172,8 +172,7 @@ Public Structure Attachment
     ''' </summary>
     Public Sub Update(ByVal piAttachID As Integer, ByVal psFolderName As String)
         Try
-            Dim bIstrans As Boolean
-            bIstrans = BeginTrans("DataSource")
+            BeginTrans("DataSource")
             Dim sSQL As String
             sSQL = "UPDATE Message_Flow_Attachments " & _
                    "SET "
@@ -208,8 +207,7 @@ Public Structure Attachment
     ''' </summary>
     Public Sub UpdaterevFlowId(ByVal piFlowID As Integer, ByVal piMsgID As Integer, ByVal piPrevFlowId As Integer)
         Try
-            Dim bIstrans As Boolean
-            bIstrans = BeginTrans("DataSource")
+            BeginTrans("DataSource")
             Dim sSQL As String
             sSQL = "UPDATE Message_Flow " & _
                    "SET "
@@ -228,8 +226,7 @@ Public Structure Attachment
 
     Public Function DeleteAttachmentByAttachId(ByVal piAttachID As Integer)
         Try
-            Dim bIstrans As Boolean
-            bIstrans = BeginTrans("DataSource")
+            BeginTrans("DataSource")
             Dim sSQL As String
             sSQL = "DELETE FROM Message_Flow_Attachments WHERE AttachID = " & piAttachID
 
@@ -245,8 +242,7 @@ Public Structure Attachment
 
     Public Sub UpdateUploadedByAutoDCRFlag(ByVal piAttachID As Integer, ByVal UploadedByAutoDCR As Short)
         Try
-            Dim bIstrans As Boolean
-            bIstrans = BeginTrans("DataSource")
+            BeginTrans("DataSource")
             Dim sSQL As String
             sSQL = "UPDATE Message_Flow_Attachments " & _
                    "SET "
@@ -284,8 +280,7 @@ Public Structure Attachment
 
     Public Sub UpdateAttachOrder(ByVal piAttachID As Integer, ByVal piAttachOrder As Integer)
         Try
-            Dim bIstrans As Boolean
-            bIstrans = BeginTrans("DataSource")
+            BeginTrans("DataSource")
             Dim sSQL As String
             sSQL = "UPDATE Message_Flow_Attachments " & _
                    "SET "
@@ -324,8 +319,7 @@ Public Structure Attachment
 
     Public Sub UpdateVitualPath(ByVal piAttachID As Integer, ByVal psVirtualPath As String)
         Try
-            Dim bIstrans As Boolean
-            bIstrans = BeginTrans("DataSource")
+            BeginTrans("DataSource")
             Dim sSQL As String
             sSQL = "UPDATE Message_Flow_Attachments " & _
                    "SET "
@@ -344,8 +338,7 @@ Public Structure Attachment
 
     Public Sub UpdateCMSPath(ByVal piAttachID As Integer, ByVal psCMSPath As String)
         Try
-            Dim bIstrans As Boolean
-            bIstrans = BeginTrans("DataSource")
+            BeginTrans("DataSource")
             Dim sSQL As String
             sSQL = "UPDATE Message_Flow_Attachments " & _
                    "SET "
@@ -368,8 +361,7 @@ Public Structure Attachment
     ''' </summary>
     Public Sub UpdateRemarks(ByVal piAttachID As Integer)
         Try
-            Dim bIstrans As Boolean
-            bIstrans = BeginTrans("DataSource")
+            BeginTrans("DataSource")
             Dim sSQL As String
             sSQL = "UPDATE Message_Flow_Attachments " & _
                    "SET "
@@ -388,8 +380,7 @@ Public Structure Attachment
 
     Public Sub UpdateDocCategory(ByVal piAttachID As Integer, ByVal penDocCategory As enDocCategory)
         Try
-            Dim bIstrans As Boolean
-            bIstrans = BeginTrans("DataSource")
+            BeginTrans("DataSource")
             Dim sSQL As String
             sSQL = "UPDATE Message_Flow_Attachments " & _
                    "SET "
