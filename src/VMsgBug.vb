@@ -288,9 +288,7 @@ Public Class VMsgBug
 
     Private ReadOnly Property IniSql() As String
         Get
-            Dim lsSQL As String
-
-            lsSQL = "SELECT Msg.MsgClsId, Msg.MsgSubClsId, Msg.MsgTypId, Msg.MsgSubTypId " _
+            Return "SELECT Msg.MsgClsId, Msg.MsgSubClsId, Msg.MsgTypId, Msg.MsgSubTypId " _
                   + ",MsgBug.BugId, MsgBug.MsgNumber, MsgBug.AssignDate, MsgBug.ExpectedResolution" _
                   + ", MsgBug.ActualDuration, MsgBug.Status, MsgBug.Goal, " _
                   + " Msg.ThreadId, Msg.Subject, Msg.State, Msg.AlarmSent, Msg.Rating, " _
@@ -299,8 +297,6 @@ Public Class VMsgBug
                   + " Msg.MsgPriority, Msg.MsgCreateDt, " _
                   + " Msg.Resolved, Msg.OriginatorActive, " _
                   + " Msg.MessageBody "
-
-            Return lsSQL
         End Get
     End Property
 

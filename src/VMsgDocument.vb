@@ -30,11 +30,7 @@ Public Class VMsgDocument
 
     Private ReadOnly Property IniSql() As String
         Get
-
-            Dim lsSql As String
-
-
-            lsSql = "SELECT  Msg.MsgClsId, Msg.MsgSubClsId, Msg.MsgTypId, Msg.MsgSubTypId " & _
+            Return "SELECT  Msg.MsgClsId, Msg.MsgSubClsId, Msg.MsgTypId, Msg.MsgSubTypId " & _
                     ",MsgDocument.DocId, " & _
                     " MsgDocument.IsCheckedOut, MsgDocument.CheckedOutById, MsgDocument.Remarks, MsgDocument.CurrentSequence, MsgDocument.FlowSequence," & _
                     " Msg.ThreadId, Msg.Subject, Msg.State, " & _
@@ -47,7 +43,6 @@ Public Class VMsgDocument
                     " Msg.MessageBody, Msg.LastAttachOrder, Msg.StartDate, Msg.LastModified, Msg.BillStatus," & _
                     " Msg.StateChngeByPostId, Msg.MessageMode, Msg.MessageNo, Msg.Validity, Msg.BillDate, Msg.BillNo, Msg.TransactionArea, " & _
                     "Msg.StatusDate , Msg.DraftState, Msg.IsIntegrated, Msg.OfficeId, Msg.POfficeId, Msg.SubmittedON "
-            Return lsSql
         End Get
     End Property
 
@@ -699,7 +694,6 @@ Public Class VMsgDocument
                              Optional ByVal piPlotAreaFrom As Double = 0, _
                              Optional ByVal piPlotAreaTo As Double = 0) As DataSet
         Dim lsSql As New System.Text.StringBuilder()
-        Dim lds As New DataSet
 
         lsSql.Append("SELECT DISTINCT  isNull(PROP.ProposalID,0) as ProposalID, PROP.AreaCode as VillageId,").Append _
         ("RL.LOCATIONNAME as VillageName,isNull(PlotNo,'') as SurveyNo ").Append _
@@ -738,8 +732,7 @@ Public Class VMsgDocument
         If Trim(piVillegeId) <> "" Then lsSql.Append(" AND VillegeId IN (" & piVillegeId & ") ")
         If piPlotAreaFrom > 0 Then lsSql.Append(" And PlotArea >=").Append(piPlotAreaFrom)
         If piPlotAreaTo > 0 Then lsSql.Append(" And PlotArea <=").Append(piPlotAreaTo)
-        lds = clsDataAccessFunctions.GetData(Convert.ToString(lsSql), "", New Dictionary(Of String, Object) From {{"CaseTrack", msCaseTrack}}, "DataSource")
-        Return lds
+        Return clsDataAccessFunctions.GetData(Convert.ToString(lsSql), "", New Dictionary(Of String, Object) From {{"CaseTrack", msCaseTrack}}, "DataSource")
     End Function
     Public Shared Function GetOldSearchResult(Optional ByVal piMsgTypId As Integer = -1, _
                              Optional ByVal piMsgSubTypId As Integer = -1, _
@@ -751,7 +744,6 @@ Public Class VMsgDocument
                              Optional ByVal msCaseTrack As String = "", _
                              Optional ByVal piVillegeId As String = "") As DataSet
         Dim lsSql As New System.Text.StringBuilder()
-        Dim lds As New DataSet
 
         lsSql.Append("SELECT Id as ProposalID,VillegeId, VillageName,SurveyNo,CtsSurveyNo,Developer,").Append _
         ("ArchitectName,PlotArea, CaseTrack,0 as MsgId,'' as BCPNO, '' as TempNo,").Append _
@@ -765,17 +757,14 @@ Public Class VMsgDocument
         If psVillageName.Trim <> "" Then lsSql.Append(" AND UPPER(VillageName) Like '" & EscapeSqlText(psVillageName.Trim.ToUpper) & "%' ")
         If Trim(piVillegeId) <> "" Then lsSql.Append(" AND VillegeId IN (" & piVillegeId & ") ")
 
-        lds = clsDataAccessFunctions.GetData(Convert.ToString(lsSql), "", Nothing, "DataSource")
-        Return lds
+        Return clsDataAccessFunctions.GetData(Convert.ToString(lsSql), "", Nothing, "DataSource")
     End Function
     Public Shared Function GetDateRangeFilteration(ByVal pdtStartDate As Date, ByVal pdtEndDate As Date, _
                                                  ByVal psDatabaseFieldName As String, _
                                                  Optional ByVal psOperator As String = " AND ", _
                                                  Optional ByVal psRangeOperator As String = " BETWEEN ") As String
         Dim lsSql As String = ""
-        Dim lsDBType As String
-        lsDBType = UCase(clsDataAccessFunctions.GetDataSourceType)
-        Select Case lsDBType
+        Select Case UCase(clsDataAccessFunctions.GetDataSourceType)
             Case "ORACLE"
                 If pdtStartDate <> #1/1/1900# Or pdtEndDate <> #1/1/1900# Then
                     lsSql = lsSql & " " & psOperator & _
@@ -816,8 +805,6 @@ Public Class VMsgDocument
                             Optional ByVal pbSortAscending As Boolean = False, _
                             Optional ByVal psCaseType As String = "", Optional ByVal IsApprovedOnly As Boolean = False) As DataSet
         Dim lsSql As String
-
-        Dim mdsSet As New DataSet()
 
         lsSql = "SELECT Msg.MsgId,Msg.State,MT.TargetId, P.Name," & _
                      "CASE Prop.BCPNO  WHEN '' THEN Prop.TempNo  ELSE Prop.BCPNO END  AS FileNo " & _
@@ -891,8 +878,7 @@ Public Class VMsgDocument
         End If
 
 
-        mdsSet = clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource")
-        Return mdsSet
+        Return clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource")
     End Function
     Public Function GetThreadIdByMsgId(ByVal piMsgTypId As Integer, _
                             ByVal piMsgSubTypId As Integer, _

@@ -133,7 +133,6 @@ Partial Public Class VMsgQuery
 
         Dim lyRow As DataRow
         Dim lsSql As String
-        Dim liIdx As Integer
         Dim lsQryId As String
 
         ' Does nothing unless QueryState was read or set. A table that was never loaded writes no
@@ -143,7 +142,6 @@ Partial Public Class VMsgQuery
             ' call.
             lsSql = "" ' to accumalate the INSERT statements
 
-            liIdx = 0 ' Get user index
             lsQryId = LeafID
 
             ' ---------------------------------------
@@ -458,9 +456,7 @@ ErrHand:
     ''' </summary>
     Private ReadOnly Property IniSql() As String
         Get
-            Dim lsSql As String
-
-            lsSql = "SELECT Msg.MsgClsId, Msg.MsgSubClsId, Msg.MsgTypId, Msg.MsgSubTypId " & _
+            Return "SELECT Msg.MsgClsId, Msg.MsgSubClsId, Msg.MsgTypId, Msg.MsgSubTypId " & _
                     ",MsgQry.QryId, MsgQry.IsReply, Msg.ThreadId, Msg.Subject, " & _
                     "Msg.State, Msg.AlarmSent, Msg.Rating, " & _
                     " Msg.CategoryId, Msg.MsgSrcClsId, Msg.MsgSrcId, " & _
@@ -468,7 +464,6 @@ ErrHand:
                     " Msg.MsgPriority, Msg.MsgCreateDt, " & _
                     " Msg.Resolved, Msg.OriginatorActive, " & _
                     " Msg.MessageBody "
-            Return lsSql
         End Get
     End Property
 

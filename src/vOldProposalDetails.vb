@@ -233,7 +233,6 @@ Public Class vOldProposalDetails
     ''' </summary>
     Public Shared Function GetSearchResult(Optional ByVal psCtsSurveyNo As String = "", Optional ByVal psSurveyNo As String = "", Optional ByVal psArchitectName As String = "", Optional ByVal psDeveloper As String = "", Optional ByVal psVillageName As String = "", Optional ByVal piVillegeId As Integer = 0) As DataSet
         Dim loSQL As New StringBuilder
-        Dim lds As New DataSet
         loSQL.Append("SELECT Id as ProposalID,VillegeId, VillageName,SurveyNo,CtsSurveyNo,Developer,").
                         Append("ArchitectName,PlotArea,'' as CaseTrack,0 as MsgId,'' as BCPNO, '' as TempNo,").
                         Append("ApprovedOn, Remark FROM OldProposalDetails ").
@@ -296,8 +295,7 @@ Public Class vOldProposalDetails
             ' This is the last filter, so it needs no trailing space.
             loSQL.Append("AND PROP.AreaCode IN (" & piVillegeId & ")")
         End If
-        lds = GetData(Convert.ToString(loSQL))
-        GetSearchResult = lds
+        GetSearchResult = GetData(Convert.ToString(loSQL))
     End Function
     ''' <summary>
     ''' Overwrites every column of the row whose Id is piId. Errors are logged, not raised, and the
