@@ -892,11 +892,11 @@ Public Class Message
         End Get
     End Property
     Public Function ResolveThread(ByVal Reslv As Boolean)
-        Const MESSAGE_TABLE As String = "DataSource"
+        Const MESSAGE_DATA_SOURCE As String = "DataSource"
         Dim sSql As New StringBuilder
 
         sSql.Append("UPDATE Message SET Resolved=" & clsMsgCommon.GetBoolVal(Reslv)).Append(" WHERE ThreadId = ").Append(Thread.LeafId)
-        clsDataAccessFunctions.UpdateData(sSql.ToString, MESSAGE_TABLE)
+        clsDataAccessFunctions.UpdateData(sSql.ToString, MESSAGE_DATA_SOURCE)
     End Function
     Public Property Thread() As VThread
         Get
@@ -913,8 +913,8 @@ Public Class Message
                     With rsDataAccess
                         If Not .Rows.Count = 0 Then
                             lThreadID = rsDataAccess.Rows(0)("ThreadId")
-                            Dim lVMsg As New VThread
-                            mThread = lVMsg.GetThreadById(lThreadID)
+                            Dim lThread As New VThread
+                            mThread = lThread.GetThreadById(lThreadID)
                         End If
                     End With
                 End If

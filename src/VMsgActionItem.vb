@@ -15,7 +15,7 @@ Public Class VMsgActionItem
     Private mlAssignTo As Long
     Private mdtEndDate As DateTime
     Private mdtStartDate As DateTime
-    Private miActionByID As Long
+    Private mlActionByID As Long
     Private msDetails As String
     Private mdtVisitedOn As DateTime
     Public VErr As VError
@@ -143,10 +143,10 @@ Public Class VMsgActionItem
 
     Public Property ActionByID() As Long
         Get
-            Return miActionByID
+            Return mlActionByID
         End Get
         Set(ByVal Value As Long)
-            miActionByID = Value
+            mlActionByID = Value
         End Set
     End Property
 

@@ -10,8 +10,8 @@ Partial Public Class VMsgQuery
     ''' Set by the caller after it edits responder state; UpdateQueryWithNoTransaction then rewrites
     ''' the responders, as it does when the base StateChanged flag is set.
     ''' </summary>
-    Private mbStateChanged As Boolean
-    Private mState As DataTable
+    Private mbQueryStateChanged As Boolean
+    Private mQueryState As DataTable
 
     Private mbIsReply As Boolean
     Public VErr As CoServer.VError
@@ -61,34 +61,34 @@ Partial Public Class VMsgQuery
 
             ' The state table is loaded once and cached. Later reads return the same instance, and
             ' the setter replaces it.
-            If mState Is Nothing Then
+            If mQueryState Is Nothing Then
                 ' A LeafID of 0 means the query has no stored state rows yet, so an empty table is
                 ' used and no query runs.
                 If LeafID = 0 Then
-                    mState = New DataTable
+                    mQueryState = New DataTable
                 Else
-                    mState = New DataTable
+                    mQueryState = New DataTable
                     lsSql = "SELECT ResponderClsId, ResponderSubClsId, ResponderId, "
                     lsSql = lsSql & " Locked, Replied FROM Message$Query_State "
                     lsSql = lsSql & " WHERE QryId = " & LeafID
 
-                    mState = clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource").Tables(0)
+                    mQueryState = clsDataAccessFunctions.GetData(lsSql, "", Nothing, "DataSource").Tables(0)
                 End If
             End If
-            Return mState
+            Return mQueryState
         End Get
 
         Set(ByVal vData As DataTable)
-            mState = vData
+            mQueryState = vData
         End Set
     End Property
 
     Public Property QueryStateChanged() As Boolean
         Get
-            Return mbStateChanged
+            Return mbQueryStateChanged
         End Get
         Set(ByVal value As Boolean)
-            mbStateChanged = value
+            mbQueryStateChanged = value
         End Set
     End Property
 
@@ -137,7 +137,7 @@ Partial Public Class VMsgQuery
 
         ' Does nothing unless QueryState was read or set. A table that was never loaded writes no
         ' rows.
-        If Not mState Is Nothing Then
+        If Not mQueryState Is Nothing Then
             ' All INSERTs go into one batch, one statement per line, and are sent in a single
             ' call.
             lsSql = "" ' to accumalate the INSERT statements
@@ -200,7 +200,7 @@ ErrHand:
 
         On Error GoTo ErrHand
 
-        If Not mState Is Nothing Then
+        If Not mQueryState Is Nothing Then
             DeleteResponders()
             CreateResponders()
         End If
